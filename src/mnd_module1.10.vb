@@ -5,7 +5,7 @@ Partial Public Module mnd_module1
     ''' <summary>
     ''' Generates one year of hourly data into a 15 × 8762 table for the given site.
     ''' </summary>
-    Friend Function get_meteo_etu(ByVal lat As Single, ByVal lon As Single, ByVal alt As Single, ByVal tzone As Single, ByVal lage As Short, ByVal datapath As String, ByVal outpath As String, ByVal horname As String, ByVal period_TTX As Short, ByVal period_GHX As Short, ByVal Ta_WiMoX As Short, ByVal Ta_SoMoX As Short, ByVal Gh_WiMoX As Short, ByVal Gh_SoMoX As Short, ByVal Ta_extrX As Short, ByVal gh_extrX As Short, ByVal Ta_yearX As Short, ByVal Gh_yearX As Short, ByVal randomseedX As Short) As mnd_class1.f8762_15s
+    Public Function get_meteo_etu(ByVal lat As Single, ByVal lon As Single, ByVal alt As Single, ByVal tzone As Single, ByVal lage As Short, ByVal datapath As String, ByVal outpath As String, ByVal horname As String, ByVal period_TTX As Short, ByVal period_GHX As Short, ByVal Ta_WiMoX As Short, ByVal Ta_SoMoX As Short, ByVal Gh_WiMoX As Short, ByVal Gh_SoMoX As Short, ByVal Ta_extrX As Short, ByVal gh_extrX As Short, ByVal Ta_yearX As Short, ByVal Gh_yearX As Short, ByVal randomseedX As Short) As mnd_class1.f8762_15s
         ' Gibt in f8762_15s(0,8760)-(0,8761):(Maxipoly) Startjahr fuer T&Dewpointtemp 1961/2000
         ' und fuer Globalrad 1961/1986 zurueck. Bei Fehlermeldung wird die errormessage in
         ' fd(0,8761) zurueckgegeben.
@@ -233,7 +233,7 @@ Partial Public Module mnd_module1
     ''' Like get_meteo_etu, but produces three generated years one after another in a 15 × 26282
     ''' table. The seed is not taken from the caller.
     ''' </summary>
-    Friend Function get_meteo_etu3(ByVal lat As Single, ByVal lon As Single, ByVal alt As Single, ByVal tzone As Single, ByVal lage As Short, ByVal datapath As String, ByVal outpath As String, ByVal horname As String, ByVal period_TTX As Short, ByVal period_GHX As Short, ByVal Ta_WiMoX As Short, ByVal Ta_SoMoX As Short, ByVal Gh_WiMoX As Short, ByVal Gh_SoMoX As Short, ByVal Ta_extrX As Short, ByVal gh_extrX As Short, ByVal Ta_yearX As Short, ByVal Gh_yearX As Short) As mnd_class1.f26282_15s
+    Public Function get_meteo_etu3(ByVal lat As Single, ByVal lon As Single, ByVal alt As Single, ByVal tzone As Single, ByVal lage As Short, ByVal datapath As String, ByVal outpath As String, ByVal horname As String, ByVal period_TTX As Short, ByVal period_GHX As Short, ByVal Ta_WiMoX As Short, ByVal Ta_SoMoX As Short, ByVal Gh_WiMoX As Short, ByVal Gh_SoMoX As Short, ByVal Ta_extrX As Short, ByVal gh_extrX As Short, ByVal Ta_yearX As Short, ByVal Gh_yearX As Short) As mnd_class1.f26282_15s
         ' Gibt in f8762_15s(0,8760)-(0,8761):(Maxipoly) Startjahr fuer T&Dewpointtemp 1961/2000
         ' und fuer Globalrad 1961/1986 zurueck. Bei Fehlermeldung wird die errormessage in
         ' fd(0,8761) zurueckgegeben.

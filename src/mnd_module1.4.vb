@@ -1,6 +1,6 @@
 Partial Public Module mnd_module1
 
-    Friend Function get_meteo_spectral(ID As String, name As String, lat As Single, lon As Single, alt As Single, tzone As Single, lage As Short, _
+    Public Function get_meteo_spectral(ID As String, name As String, lat As Single, lon As Single, alt As Single, tzone As Single, lage As Short, _
                                 Impdata As mnd_class1.impdata, datapath As String, outpath As String, tisys As Short, Horshave As Boolean, _
                                 inclin As Short, azim As Short, albedoF As Single, stypt As Short, format As Short, _
                                 tlvar As Boolean, tlmo() As Single, horname As String, _

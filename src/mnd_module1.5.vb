@@ -6,7 +6,7 @@ Partial Public Module mnd_module1
     ''' Returns hourly values in row 0, up to 8784 entries (366 × 24), and an error code in row 1,
     ''' index 0.
     ''' </summary>
-    Friend Function get_meteo_tiltmove(ID As String, name As String, lat As Single, lon As Single, _
+    Public Function get_meteo_tiltmove(ID As String, name As String, lat As Single, lon As Single, _
            alt As Single, tzone As Single, lage As Short, Impdata As mnd_class1.impdata, _
            datapath As String, outpath As String, tisys As Short, Horshave As Boolean, _
            inclin As Short, azim As Short, albedoF As Single, _

@@ -7,7 +7,7 @@ Partial Public Module mnd_module1
     ''' is the status: 12 when the database file is missing, otherwise 0 or a number taken from an
     ''' error message.
     ''' </summary>
-    Friend Function get_meteo_h(ByVal ID As String, ByVal name As String, ByVal lat As Single, ByVal lon As Single, _
+    Public Function get_meteo_h(ByVal ID As String, ByVal name As String, ByVal lat As Single, ByVal lon As Single, _
                              ByVal alt As Single, ByVal tzone As Single, ByVal lage As Short, ByVal Impdata As mnd_class1.impdata, _
                              ByVal datapath As String, ByVal outpath As String, ByVal tisys As Short, _
                              ByVal Horshave As Boolean, ByVal inclin As Short, ByVal azim As Short, ByVal albedoF As Single, _

@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Partial Module mnd_module1
-    Friend Function get_meteo_elranex3_m( _
+    Public Function get_meteo_elranex3_m( _
 ByVal lat As Single, _
 ByVal lon As Single, _
 ByVal alt As Single, _
@@ -264,7 +264,7 @@ ByVal Gh_yearX As Short) As mnd_class1.f39_15s
     End Function
 
 
-    Friend Function get_meteo_elranex_m( _
+    Public Function get_meteo_elranex_m( _
 ByVal lat As Single, _
 ByVal lon As Single, _
 ByVal alt As Single, _

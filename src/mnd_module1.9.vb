@@ -19,7 +19,7 @@ Partial Module mnd_module1
     '''  long-wave radiation up (negative), long-wave radiation down, snt
     '''  index 525600: periods, index 525601: status (row 0) and annual values
     '''</remarks>
-    Friend Function get_meteo_etu_min(ByVal lat As Single, ByVal lon As Single, ByVal alt As Single,
+    Public Function get_meteo_etu_min(ByVal lat As Single, ByVal lon As Single, ByVal alt As Single,
                                       ByVal tzone As Single, ByVal lage As Short, ByVal datapath As String,
                                       ByVal outpath As String, ByVal horname As String, ByVal period_TTX As Short,
                                       ByVal period_GHX As Short,

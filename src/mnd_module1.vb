@@ -13,7 +13,7 @@ Partial Public Module mnd_module1
     ''' code: 12 if the database file is missing, 0 after setup, or the number taken from the
     ''' message of an exception thrown during the plane calculation.
     ''' </summary>
-    Friend Function get_meteo_pvscout(ByVal ID As String, ByVal name As String, ByVal lat As Single, ByVal lon As Single, _
+    Public Function get_meteo_pvscout(ByVal ID As String, ByVal name As String, ByVal lat As Single, ByVal lon As Single, _
         ByVal alt As Single, ByVal tzone As Single, ByVal lage As Short, ByVal ImportValues As impdata, _
         ByVal datapath As String, ByVal outpath As String, _
         ByVal tisys As Short, ByVal Horshave As Boolean, ByVal inclin As Short, ByVal azim As Short, ByVal albedoF As Single, _
