@@ -29,7 +29,7 @@ Module horizont
         ' Um den Kreis: letzter Punkt - 360 vorne, erster Punkt + 360 hinten
         Dim az0 As New List(Of Double)(pts.Keys)
         Dim el0 As New List(Of Double)(pts.Values)
-        az0.Insert(0, az0(HorPt - 1) - 360) : el0.Insert(0, el0(HorPt))
+        az0.Insert(0, az0(HorPt - 1) - 360) : el0.Insert(0, el0(HorPt - 1))
         az0.Add(az0(1) + 360) : el0.Add(el0(1))
         Dim k As Integer = 0
         For i As Integer = 0 To 360
