@@ -158,8 +158,37 @@ Module InterPolation
         End If
     End Sub
 
+    ''' <summary>
+    ''' Reads an hourly year: one hour a line, Gh and Bn (W/m2) as the first two numbers, separated
+    ''' by blanks, tabs, commas or semicolons; other lines are skipped. Fills gh4/bm4, the monthly
+    ''' means ghi and BmMonth (12: mean), imp_gh and STyp 6.
+    ''' </summary>
     Public Sub Import_hourly_values(ByVal file As String)
-        Throw New NotImplementedException()
+        Dim n As Integer = 0
+        Array.Clear(gh4, 0, gh4.Length)
+        Array.Clear(bm4, 0, bm4.Length)
+        For Each line As String In IO.File.ReadLines(file)
+            Dim p() As String = line.Split(New Char() {" "c, vbTab, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim g, b As Single
+            If n <= 8783 AndAlso p.Length >= 2 AndAlso Single.TryParse(p(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, g) _
+                AndAlso Single.TryParse(p(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, b) Then
+                gh4(n) = g
+                bm4(n) = b
+                n += 1
+            End If
+        Next
+        ghi(12) = 0
+        BmMonth(12) = 0
+        For m As Integer = 0 To 11
+            Dim h1 As Integer = tnr(m + 1, sy(m + 1)) * 24
+            Dim nh As Integer = tnr(m + 2, sy(m + 1)) * 24 - h1
+            ghi(m) = gh4.Skip(h1).Take(nh).Sum() / nh
+            BmMonth(m) = bm4.Skip(h1).Take(nh).Sum() / nh
+            ghi(12) += ghi(m) / 12
+            BmMonth(12) += BmMonth(m) / 12
+        Next
+        imp_gh = True
+        STyp = 6
     End Sub
 
 End Module

@@ -31,7 +31,7 @@ Module Sonne
         For leap As Short = 0 To 1
             tnr(1, leap) = 0
             For m As Short = 1 To 12
-                tnr(m + 1, leap) = tnr(m, leap) + ndays(m - 1) + IIf(m = 2, leap, 0)
+                tnr(m + 1, leap) = tnr(m, leap) + ndays(m - 1) + If(m = 2, leap, 0)
             Next
         Next
     End Sub

@@ -276,6 +276,7 @@ Partial Public Module mnd_module1
             ' j grows by 24 per day across the months in order, so row 0 stays continuous from the
             ' first hour.
             For u = 0 To 11
+                dpm = DaysPerMonth(u)
                 For dofm = 0 To dpm - 1
                     dofy = CShort(dofm + tnr(u + 1, sy(u + 1)))
                     For hi = 0 To 23

@@ -226,9 +226,8 @@ Partial Public Module mnd_module1
                         mydat.fd(11, j) = mydat.fd(11, j) + ghlum(dofy, hi)
                         mydat.fd(12, j) = mydat.fd(12, j) + iru(dofy, hi)
                         mydat.fd(13, j) = mydat.fd(13, j) + ird(dofy, hi)
-                        ' snt is indexed by day, so adding it 24 times and dividing by 24 leaves
-                        ' snt(j).
-                        mydat.fd(14, j) = mydat.fd(14, j) + snt(j)
+                        ' snt is indexed by hour of the year, so the day's mean is its 24 hours divided by 24.
+                        mydat.fd(14, j) = mydat.fd(14, j) + snt(j * 24 + hi)
                     Next hi
                     mydat.fd(0, j) = mydat.fd(0, j) / 24
                     mydat.fd(2, j) = mydat.fd(2, j) / 24

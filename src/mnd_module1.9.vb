@@ -52,6 +52,7 @@ Partial Module mnd_module1
         Dim tminx, stx, ddy As Single
         Dim ffx, ff_next, ff_pre As Single
         Dim n As Long
+        Dim nh As Long = -1 'Stunde des Jahres fuer snt
         Dim i4 As Long
         Dim taminx, tampm2y As Single
         Dim detraxx, dosx, tdx As Single
@@ -197,7 +198,7 @@ Partial Module mnd_module1
                             '-------------------------------------------------
                             ' values of the next hour
                             '-------------------------------------------------
-                            n = n + 1
+                            nh = nh + 1
                             If hi < 23 Then
                                 taminx = ta(dofy, hi + 1)
                                 ff_next = ff(dofy, hi + 1)
@@ -209,7 +210,7 @@ Partial Module mnd_module1
                                 zeitIS = bew(dofy, hi + 1)
                                 stx = dd(dofy, hi + 1)
                                 ghlumx = ghlum(dofy, hi + 1)
-                                dirx = snt(n + 1)
+                                dirx = snt(nh + 1)
                             Else
                                 ' Past day index 364 there is no next day, so the current hour
                                 ' stands in for the next one. The second half-hour then stays
@@ -225,7 +226,7 @@ Partial Module mnd_module1
                                     zeitIS = bew(dofy + 1, 0)
                                     stx = dd(dofy + 1, 0)
                                     ghlumx = ghlum(dofy + 1, 0)
-                                    dirx = snt(n + 1)
+                                    dirx = snt(nh + 1)
                                 Else
                                     taminx = ta(dofy, hi)
                                     ff_next = ff(dofy, hi)
@@ -237,7 +238,7 @@ Partial Module mnd_module1
                                     zeitIS = bew(dofy, hi)
                                     stx = dd(dofy, hi)
                                     ghlumx = ghlum(dofy, hi)
-                                    dirx = snt(n)
+                                    dirx = snt(nh)
                                 End If
                             End If
                             ' values of the previous hour
@@ -252,7 +253,7 @@ Partial Module mnd_module1
                                 zeitWIS = bew(dofy, hi - 1)
                                 ddy = dd(dofy, hi - 1)
                                 ghlum_pre = ghlum(dofy, hi - 1)
-                                dir_pre = snt(n - 1)
+                                dir_pre = snt(nh - 1)
                             Else
                                 ' The first hour of the year has no predecessor, so the current
                                 ' hour stands in and the first half-hour stays flat.
@@ -267,7 +268,7 @@ Partial Module mnd_module1
                                     zeitWIS = bew(dofy - 1, 23)
                                     ddy = dd(dofy - 1, 23)
                                     ghlum_pre = ghlum(dofy - 1, 23)
-                                    dir_pre = snt(n - 1)
+                                    dir_pre = snt(nh - 1)
                                 Else
                                     tampm2y = ta(dofy, hi)
                                     ff_pre = ff(dofy, hi)
@@ -279,7 +280,7 @@ Partial Module mnd_module1
                                     zeitWIS = bew(dofy, hi)
                                     ddy = dd(dofy, hi)
                                     ghlum_pre = ghlum(dofy, hi)
-                                    dir_pre = snt(n)
+                                    dir_pre = snt(nh)
                                 End If
                             End If
 
@@ -304,7 +305,7 @@ Partial Module mnd_module1
                                     ' Wind direction is not interpolated. Each half-hour takes a
                                     ' whole neighbouring hour's direction.
                                     tminx = ddy
-                                    tgm = (mntx - 30) / 60 * (dirx - snt(n)) + snt(n)
+                                    tgm = (mntx - 30) / 60 * (dirx - snt(nh)) + snt(nh)
                                 Else
                                     ' Before minute 30 the line runs back toward the previous
                                     ' hour. Minute 0 with 10 now and 8 before gives -30/60*2+10 =
@@ -319,7 +320,7 @@ Partial Module mnd_module1
                                     zeit = (mntx - 30) / 60 * (bew(dofy, hi) - zeitWIS) + bew(dofy, hi)
                                     ghlum_act = (mntx - 30) / 60 * (ghlum(dofy, hi) - ghlum_pre) + ghlum(dofy, hi)
                                     tminx = stx
-                                    tgm = (mntx - 30) / 60 * (snt(n) - dir_pre) + snt(n)
+                                    tgm = (mntx - 30) / 60 * (snt(nh) - dir_pre) + snt(nh)
                                 End If
 
                                 ' A measured minute value for column 0 is used only when it is not
