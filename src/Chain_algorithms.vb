@@ -55,6 +55,17 @@ Module Chain_algorithms
         Return sinhs > 0 And hs < HHor(CInt(((Azs + 180) Mod 360 + 360) Mod 360))
     End Function
 
+    ' Summe der Stundenwerte a der Tage d1 bis d2
+    Private Function DaySum(ByVal a(,) As Single, ByVal d1 As Integer, ByVal d2 As Integer) As Double
+        Dim sum As Double = 0
+        For d As Integer = d1 To d2
+            For h As Integer = 0 To 23
+                sum += a(d, h)
+            Next
+        Next
+        Return sum
+    End Function
+
     ' Wert am Tag d aus Monatswerten v(0-11), linear zwischen den Monatsmitten
     Private Function MidMonth(ByVal v() As Single, ByVal d As Double) As Double
         Dim ly As Short = sy(1)
@@ -200,14 +211,8 @@ Module Chain_algorithms
                     Next
                 Next
             Else
-                Dim exsum As Double = 0
-                For d As Integer = d1 To d2
-                    For h As Integer = 0 To 23
-                        exsum += ehx(d, h)
-                    Next
-                Next
                 Dim target As Double = gm(m) * (d2 - d1 + 1) * 24
-                Dim kt As Double = Min(0.8, target / Max(exsum, 1))
+                Dim kt As Double = Min(0.8, target / Max(DaySum(ehx, d1, d2), 1))
                 For d As Integer = d1 To d2
                     z = 0.3 * z + 0.95 * Gauss()
                     Dim kd As Double = Max(0.05, Min(0.85, kt + 1.3 * kt * (1 - kt) * z))
@@ -217,12 +222,7 @@ Module Chain_algorithms
                     Next
                 Next
                 For it As Integer = 0 To 9
-                    Dim sum As Double = 0
-                    For d As Integer = d1 To d2
-                        For h As Integer = 0 To 23
-                            sum += Gh(d, h)
-                        Next
-                    Next
+                    Dim sum As Double = DaySum(Gh, d1, d2)
                     If sum <= 0 Then Exit For
                     For d As Integer = d1 To d2
                         For h As Integer = 0 To 23
@@ -234,28 +234,23 @@ Module Chain_algorithms
             End If
 
             ' Diffus (gdif), bei dhimp auf dhi skaliert; Direktnormal und -horizontal
-            Dim dsum As Double = 0
             For d As Integer = d1 To d2
                 For h As Integer = 0 To 23
                     UseSun(d, h)
                     gdif(d, h) = DiffuseOf(Gh(d, h), I0(d), sunpart)
                     dh(d, h) = gdif(d, h)
-                    dsum += dh(d, h)
                 Next
             Next
+            Dim dsum As Double = DaySum(dh, d1, d2)
             For d As Integer = d1 To d2
-                Dim gsum As Double = 0
-                Dim exday As Double = 0
                 For h As Integer = 0 To 23
                     UseSun(d, h)
                     If dhimp And dsum > 0 Then dh(d, h) = Min(Gh(d, h), dh(d, h) * dhi(m) * (d2 - d1 + 1) * 24 / dsum)
                     If STyp <> 6 Then Bm(d, h) = If(sinhs > 0.01, Min((Gh(d, h) - dh(d, h)) / Max(sinhs, 0.01), I0(d) * sunpart), 0)
                     BMh(d, h) = Min(Gh(d, h), Bm(d, h) * Max(sinhs, 0))
                     dh(d, h) = Gh(d, h) - BMh(d, h)
-                    gsum += Gh(d, h)
-                    exday += ehx(d, h)
                 Next
-                ktdy(d) = If(exday > 0, gsum / Max(exday, 1), 0)
+                ktdy(d) = DaySum(Gh, d, d) / Max(DaySum(ehx, d, d), 1)
             Next
         Next
 
