@@ -197,7 +197,8 @@ Module Chain_algorithms
         Next
 
         ' Globalstrahlung: Tagesklarheit AR(1) um das Monatsmittel, Stunden AR(1), hoechstens Klarhimmel,
-        ' je Monat auf das Monatsmittel skaliert; STyp 6: Gh und Bm aus dem Stundenimport
+        ' je Monat auf das Monatsmittel skaliert (zuletzt hoechstens extraterrestrisch); STyp 6: Gh und
+        ' Bm aus dem Stundenimport
         Dim zh As Double
         z = 0
         For m As Integer = 0 To 11
@@ -227,7 +228,7 @@ Module Chain_algorithms
                     For d As Integer = d1 To d2
                         For h As Integer = 0 To 23
                             Gh(d, h) *= target / sum
-                            If it < 9 Then Gh(d, h) = Min(Gh(d, h), Gcs(d, h))
+                            Gh(d, h) = Min(Gh(d, h), If(it < 9, Gcs(d, h), ehx(d, h)))
                         Next
                     Next
                 Next
@@ -410,6 +411,16 @@ Module Chain_algorithms
                 rbil(d, h) = ird(d, h) - iru(d, h)
             Next
         Next
+
+        ' Ein Jahr mit 365 Tagen geht in Tag 365 wieder in Tag 0 ueber (naechste Stunde nach dem 31.12.)
+        If ndays = 365 Then
+            For Each a As Single(,) In {ta, td, ff, dd, prs, ppt, bew, ghlum, iru, ird}
+                For h As Integer = 0 To 23
+                    a(365, h) = a(0, h)
+                Next
+            Next
+            Array.Copy(snt, 0, snt, 8760, 24)
+        End If
 
         ' Monats- und Tageswerte (Index 12: Mittel, Summe fuer ppi und sdi; minti/maxti des Jahres)
         For m As Integer = 0 To 12
