@@ -3,7 +3,7 @@ Imports System.IO
 Imports mnd_70
 
 ' Generates one PV year for a site and prints its monthly means.
-' Usage: dotnet run --project example -- LAT LON [ALT]   (ALT -999: from the terrain data)
+' Usage: dotnet run --project example -- LAT LON [ALT]   (no ALT: from the terrain points, which lie in Switzerland)
 Module Program
     Sub Main(args As String())
         Dim inv As CultureInfo = CultureInfo.InvariantCulture
