@@ -37,17 +37,17 @@ Module InterPolation
         Return LoadTable("SELECT WMONR, LAT, LON, ALT, TZ, GHTREND, GHVAR, GHQUAL FROM stations")
     End Function
 
-    ''' <summary>Monthly normals (M01..M12) of every station for one parameter.</summary>
-    Friend Function Normals(ByVal par As String) As Dictionary(Of Long, Single())
-        Dim res As New Dictionary(Of Long, Single())
+    ''' <summary>Monthly normals (M01..M12) of every station, by parameter (GH, TA, ...) and station number.</summary>
+    Friend Function Normals() As Dictionary(Of String, Dictionary(Of Long, Single()))
+        Dim res As New Dictionary(Of String, Dictionary(Of Long, Single()))
         For Each r As DataRow In LoadTable("SELECT WMONR, PAR, M01, M02, M03, M04, M05, M06, M07, M08, M09, M10, M11, M12 FROM normals").Rows
-            If CStr(r(1)).Trim() = par Then
-                Dim v(11) As Single
-                For m As Integer = 0 To 11
-                    v(m) = r(m + 2)
-                Next
-                res(r(0)) = v
-            End If
+            Dim par As String = CStr(r(1)).Trim()
+            If Not res.ContainsKey(par) Then res(par) = New Dictionary(Of Long, Single())
+            Dim v(11) As Single
+            For m As Integer = 0 To 11
+                v(m) = r(m + 2)
+            Next
+            res(par)(r(0)) = v
         Next
         Return res
     End Function
@@ -102,8 +102,9 @@ Module InterPolation
     Private Sub FillMonthly(ByVal used As List(Of KeyValuePair(Of DataRow, Double)), ByVal lapse As Boolean)
         Dim pars() As String = {"GH", "TA", "TD", "FF", "DD", "RR", "RD"}
         Dim res(6, 12) As Single
+        Dim all As Dictionary(Of String, Dictionary(Of Long, Single())) = Normals()
         For p As Integer = 0 To 6
-            Dim nm As Dictionary(Of Long, Single()) = Normals(pars(p))
+            Dim nm As Dictionary(Of Long, Single()) = all(pars(p))
             If p = 4 Then
                 For m As Integer = 0 To 11
                     res(p, m) = nm(used(0).Key(0))(m)

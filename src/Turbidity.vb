@@ -23,7 +23,7 @@ Module Turbidity
     ''' </summary>
     Public Function TLxx_lr(ByVal datadir As String, ByVal m As Short, ByVal lat As Single, ByVal lon As Single) As Single
         globaldefinitions.datadir = datadir
-        Dim tl As Dictionary(Of Long, Single()) = InterPolation.Normals("TL")
+        Dim tl As Dictionary(Of Long, Single()) = InterPolation.Normals()("TL")
         Dim wsum As Double
         tli = New Single(12) {}
         For Each p As KeyValuePair(Of DataRow, Double) In InterPolation.Nearest(InterPolation.LoadTable("SELECT WMONR, LAT, LON FROM stations"), lat, lon, 6)
