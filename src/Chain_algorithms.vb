@@ -33,7 +33,7 @@ Module Chain_algorithms
     End Function
 
     Dim rnd As Random
-    Dim minutesdone As Boolean 'Minutengeometrie und dhmi gehoeren zu ghmi
+    Dim minutesdone As Boolean 'dhmi gehoert zu ghmi
     Dim svf As Double 'Himmelssichtfaktor des Horizonts
     ' Sonnenstand je Stunde aus SetHour: sinhs, hs, Azs, cosinc, cosHs, airmass, sunpart
     Dim sun(6, 365, 23) As Single
@@ -464,18 +464,20 @@ Module Chain_algorithms
             For k As Integer = 0 To 1439
                 Sonnenwinkel((k + 0.5) / 60, False)
                 gcsmin(d, k) = ClearSky(I0(d), tl_daily(d))
+                msun(0, d, k) = sinhs : msun(1, d, k) = hs : msun(2, d, k) = Azs : msun(3, d, k) = cosHs : msun(4, d, k) = airmass
             Next
         Next
         Minutes(0)
     End Sub
 
     ' Minutenwerte ghmi aus dem Klarheitsindex kc der Stunde entlang gcsmin: variante 0 konstant,
-    ' 2 mit AR(1)-Rauschen, 3 zwei Zustaende (klar/bewoelkt); jede Stunde behaelt ihr Mittel Gh; bemi = bew
+    ' 2 mit AR(1)-Rauschen, 3 zwei Zustaende (klar/bewoelkt); jede Stunde behaelt ihr Mittel Gh, keine
+    ' Minute liegt ueber der extraterrestrischen Strahlung I0 * sinhs; bemi = bew
     Private Sub Minutes(ByVal variante As Integer)
         rnd = New Random(RandomSeed)
         Dim z As Double
         Dim clear As Boolean
-        Dim g(59) As Double
+        Dim g(59), e(59), v(59) As Double
         For d As Integer = 0 To tnr(13, sy(13)) - 1
             For h As Integer = 0 To 23
                 Dim kc As Double = If(Gcs(d, h) > 0, Gh(d, h) / Max(Gcs(d, h), 0.001), 0)
@@ -490,10 +492,37 @@ Module Chain_algorithms
                         kk = If(clear, 1, 0.25)
                     End If
                     g(k) = kk * gcsmin(d, h * 60 + k)
+                    e(k) = I0(d) * Max(0, msun(0, d, h * 60 + k))
                 Next
+                If variante = 3 Then
+                    ' Bewoelkte Minuten werden der Reihe nach klar, bis die klaren Minuten fuer das
+                    ' Mittel Gh nicht mehr im Mittel ueber I0 * sinhs steigen
+                    Dim cs As Double = 0
+                    For k As Integer = 0 To 59
+                        cs += gcsmin(d, h * 60 + k)
+                    Next
+                    For k As Integer = 0 To 59
+                        If Gh(d, h) * 60 * cs <= e.Sum() * g.Sum() Then Exit For
+                        g(k) = gcsmin(d, h * 60 + k)
+                    Next
+                End If
+                ' Auf das Mittel Gh skaliert; was ueber I0 * sinhs liegt, geht anteilig an die Minuten darunter
                 Dim sum As Double = g.Sum()
                 For k As Integer = 0 To 59
-                    ghmi(d, h * 60 + k) = CShort(If(sum > 0, g(k) * Gh(d, h) * 60 / sum, Gh(d, h)))
+                    v(k) = If(sum > 0, g(k) * Gh(d, h) * 60 / sum, Gh(d, h))
+                Next
+                Do
+                    Dim excess As Double = 0, room As Double = 0
+                    For k As Integer = 0 To 59
+                        If v(k) >= e(k) Then excess += v(k) - e(k) : v(k) = e(k) Else room += g(k)
+                    Next
+                    If excess <= 0.001 Or room <= 0 Then Exit Do
+                    For k As Integer = 0 To 59
+                        If v(k) < e(k) Then v(k) += excess * g(k) / room
+                    Next
+                Loop
+                For k As Integer = 0 To 59
+                    ghmi(d, h * 60 + k) = CShort(v(k))
                     bemi(d, h * 60 + k) = CShort(bew(d, h))
                 Next
             Next
@@ -519,10 +548,8 @@ Module Chain_algorithms
         Dim ndays As Integer = tnr(13, sy(13))
         If Not minutesdone Then
             For d As Integer = 0 To ndays - 1
-                SetDay(d)
                 For k As Integer = 0 To 1439
-                    Sonnenwinkel((k + 0.5) / 60, False)
-                    msun(0, d, k) = sinhs : msun(1, d, k) = hs : msun(2, d, k) = Azs : msun(3, d, k) = cosHs : msun(4, d, k) = airmass
+                    sinhs = msun(0, d, k) : airmass = msun(4, d, k)
                     dhmi(d, k) = CShort(DiffuseOf(ghmi(d, k), I0(d), 1))
                 Next
             Next
