@@ -497,12 +497,12 @@ Module Chain_algorithms
                 If variante = 3 Then
                     ' Bewoelkte Minuten werden der Reihe nach klar, bis die klaren Minuten fuer das
                     ' Mittel Gh nicht mehr im Mittel ueber I0 * sinhs steigen
-                    Dim cs As Double = 0
+                    Dim cs As Double = 0, es As Double = e.Sum()
                     For k As Integer = 0 To 59
                         cs += gcsmin(d, h * 60 + k)
                     Next
                     For k As Integer = 0 To 59
-                        If Gh(d, h) * 60 * cs <= e.Sum() * g.Sum() Then Exit For
+                        If Gh(d, h) * 60 * cs <= es * g.Sum() Then Exit For
                         g(k) = gcsmin(d, h * 60 + k)
                     Next
                 End If
@@ -545,20 +545,11 @@ Module Chain_algorithms
     ''' the plane set by SetPlane, horizon included.
     ''' </summary>
     Public Sub diffuse_dirint()
-        Dim ndays As Integer = tnr(13, sy(13))
-        If Not minutesdone Then
-            For d As Integer = 0 To ndays - 1
-                For k As Integer = 0 To 1439
-                    sinhs = msun(0, d, k) : airmass = msun(4, d, k)
-                    dhmi(d, k) = CShort(DiffuseOf(ghmi(d, k), I0(d), 1))
-                Next
-            Next
-            minutesdone = True
-        End If
-        For d As Integer = 0 To ndays - 1
+        For d As Integer = 0 To tnr(13, sy(13)) - 1
             Dim e0 As Double = I0(d)
             For k As Integer = 0 To 1439
                 sinhs = msun(0, d, k) : hs = msun(1, d, k) : Azs = msun(2, d, k) : cosHs = msun(3, d, k) : airmass = msun(4, d, k)
+                If Not minutesdone Then dhmi(d, k) = CShort(DiffuseOf(ghmi(d, k), e0, 1))
                 Sonne.cosinc = sinhs * cosflneig + cosHs * sinflneig * Cos(Azs * DGTORD - flazi)
                 Dim bn As Double = If(sinhs > 0.01, Min((ghmi(d, k) - dhmi(d, k)) / sinhs, e0), 0)
                 Dim dk As Double
@@ -566,6 +557,7 @@ Module Chain_algorithms
                 dkmi(d, k) = CShort(dk)
             Next
         Next
+        minutesdone = True
     End Sub
 
     ''' <summary>Adds the year's minute plane irradiance gkmi/60 (Wh/m2) of plane m into hist_schmiede(m, class of gkmi).</summary>
