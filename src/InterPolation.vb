@@ -159,6 +159,13 @@ Module InterPolation
         End If
     End Sub
 
+    ''' <summary>The first two numbers of a line, separated by blanks, tabs, commas or semicolons.</summary>
+    Friend Function TwoNumbers(ByVal line As String, ByRef a As Double, ByRef b As Double) As Boolean
+        Dim p() As String = line.Split(New Char() {" "c, vbTab, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
+        Return p.Length >= 2 AndAlso Double.TryParse(p(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, a) _
+            AndAlso Double.TryParse(p(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, b)
+    End Function
+
     ''' <summary>
     ''' Reads an hourly year: one hour a line, Gh and Bn (W/m2) as the first two numbers, separated
     ''' by blanks, tabs, commas or semicolons; other lines are skipped. Fills gh4/bm4, the monthly
@@ -169,10 +176,8 @@ Module InterPolation
         Array.Clear(gh4, 0, gh4.Length)
         Array.Clear(bm4, 0, bm4.Length)
         For Each line As String In IO.File.ReadLines(file)
-            Dim p() As String = line.Split(New Char() {" "c, vbTab, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
-            Dim g, b As Single
-            If n <= 8783 AndAlso p.Length >= 2 AndAlso Single.TryParse(p(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, g) _
-                AndAlso Single.TryParse(p(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, b) Then
+            Dim g, b As Double
+            If n <= 8783 AndAlso TwoNumbers(line, g, b) Then
                 gh4(n) = g
                 bm4(n) = b
                 n += 1

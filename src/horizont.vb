@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Math
-Imports System.Globalization
 
 ''' <summary>
 ''' Horizon line HHor(0-360): elevation in degrees for each azimuth in degrees from north,
@@ -17,10 +16,8 @@ Module horizont
     Public Sub HoriChoose(ByVal file As String)
         Dim pts As New SortedDictionary(Of Double, Double)
         For Each line As String In IO.File.ReadLines(file)
-            Dim p() As String = line.Split(New Char() {" "c, vbTab, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim az, el As Double
-            If p.Length >= 2 AndAlso Double.TryParse(p(0), NumberStyles.Float, CultureInfo.InvariantCulture, az) _
-                AndAlso Double.TryParse(p(1), NumberStyles.Float, CultureInfo.InvariantCulture, el) Then
+            If InterPolation.TwoNumbers(line, az, el) Then
                 pts(((az Mod 360) + 360) Mod 360) = el
             End If
         Next
