@@ -149,11 +149,9 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                ' The exception message becomes the error code, so calculate_x has to throw
-                ' messages that read as numbers, and Fix drops any fraction. If the message is not
-                ' numeric, Fix itself throws and the outer Catch returns the table with fd(0,8761)
-                ' still 0 and every hour at -999.
-                fdx.fd(0, 8761) = Fix(ex.Message)
+                ' A numeric exception message becomes the error code, and Fix drops any fraction.
+                ' Any other message gives code 1.
+                fdx.fd(0, 8761) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             End Try
             Dim uu As Long = -1
             For l As Short = 0 To 11
@@ -226,6 +224,7 @@ Partial Public Module mnd_module1
 
             Return fdx
         Catch ex As Exception
+            fdx.fd(0, 8761) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             Return fdx
         End Try
     End Function
@@ -405,8 +404,8 @@ Partial Public Module mnd_module1
                 Next y
             Catch ex As Exception
                 ' A failure in any year stops the remaining years. Hours already written keep
-                ' their values and the rest stay -999. The message must read as a number for Fix.
-                fdx.fd(0, 26281) = Fix(ex.Message)
+                ' their values and the rest stay -999. A message that is not a number gives code 1.
+                fdx.fd(0, 26281) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             End Try
             If Period_Adaption = 0 Then
                 fdx.fd(0, 26280) = 1961
@@ -441,6 +440,7 @@ Partial Public Module mnd_module1
 
             Return fdx
         Catch ex As Exception
+            fdx.fd(0, 26281) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             Return fdx
         End Try
     End Function
@@ -550,7 +550,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                fdx.fd(0, 8761) = Fix(ex.Message)
+                fdx.fd(0, 8761) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             End Try
             Dim uu As Long = -1
             For l As Short = 0 To 11
@@ -589,6 +589,7 @@ Partial Public Module mnd_module1
 
             Return fdx
         Catch ex As Exception
+            fdx.fd(0, 8761) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             Return fdx
         End Try
     End Function

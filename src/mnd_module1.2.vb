@@ -272,7 +272,7 @@ Partial Public Module mnd_module1
 
                 ' SIndex is a string compared with a number under Option Strict Off. A non-numeric
                 ' ID throws, and the outer handler then returns the array still holding -999
-                ' everywhere, including the status.
+                ' everywhere, with status 1.
                 If SIndex > 100 Then
                     If stypt <= 0 Then STyp = 3  ' read hourly data from Wmo.mdb
                     read_wmonr()
@@ -376,8 +376,8 @@ Partial Public Module mnd_module1
 
             Catch error00 As Exception
                 ' The exception message is converted to a number and stored as the status. A
-                ' non-numeric message throws again and is caught by the outer handler.
-                ret.fd(0, 527041) = Fix(error00.Message)
+                ' non-numeric message gives status 1.
+                ret.fd(0, 527041) = If(IsNumeric(error00.Message), Fix(error00.Message), 1)
             End Try
 
             ' min starts at -1 because it is increased before each write, so the first minute
@@ -482,6 +482,7 @@ Partial Public Module mnd_module1
             Return ret
 
         Catch ex As Exception
+            ret.fd(0, 527041) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             Return ret
         End Try
 

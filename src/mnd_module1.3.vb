@@ -369,9 +369,8 @@ Partial Public Module mnd_module1
                 Chain_algorithms.calculate_x()
             Catch ex As Exception
                 ' Fix turns a numeric message into the code, for example "12.7" gives 12. A
-                ' non-numeric message makes Fix throw, and the outer Catch then returns the table
-                ' with no hourly values copied.
-                fd_anschluss.fd(29, 0) = Fix(ex.Message) ' Fehlercode
+                ' non-numeric message gives code 1.
+                fd_anschluss.fd(29, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1) ' Fehlercode
             End Try
             Dim count As Long
             Dim ip As Short
@@ -475,9 +474,9 @@ Partial Public Module mnd_module1
             End If
 
         Catch ex As Exception
-            ' Any exception after this point returns the table as filled so far. Before index 29/0
-            ' is set to 0 it still reads -999. After that it reads 0 or the calculate_x code, even
-            ' if the copy was cut short.
+            ' Any exception after this point returns the table as filled so far, with its code in
+            ' index 29/0.
+            fd_anschluss.fd(29, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             get_meteo_gk4_h = fd_anschluss
         End Try
 

@@ -46,7 +46,7 @@ Partial Public Module mnd_module1
             Monatsname_dll()
             DayNrofMonth_dll()
             ' A non-numeric ID throws here and reaches the outer Catch, which returns the array
-            ' unchanged.
+            ' unfilled, with error code 1.
             SIndex = CLng(ID) : SName = name
             latitude = lat : longitude = lon : altitude = alt
             If altitude <= -999 Then
@@ -269,7 +269,8 @@ Partial Public Module mnd_module1
                 calculate_x()
             Catch exx As Exception
                 ' The exception message is read as a number and truncated, e.g. "15.7" gives 15.
-                nulls.fd(1, 0) = Fix(exx.Message)
+                ' A message that is not a number gives 1.
+                nulls.fd(1, 0) = If(IsNumeric(exx.Message), Fix(exx.Message), 1)
             End Try
             ''write result to dataarray
             j = 0
@@ -288,6 +289,7 @@ Partial Public Module mnd_module1
 
             Return nulls
         Catch ex As Exception
+            nulls.fd(1, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             Return nulls
         End Try
     End Function

@@ -61,7 +61,7 @@ Partial Public Module mnd_module1
             Monatsname_dll()
             DayNrofMonth_dll()
             ' A non-numeric ID throws here. The outer handler then returns the table with every
-            ' cell still at -999, including the status cell.
+            ' cell still at -999 and status 1.
             globaldefinitions.SIndex = CLng(ID)
             globaldefinitions.SName = name
             globaldefinitions.latitude = lat
@@ -409,7 +409,7 @@ Partial Public Module mnd_module1
                 Catch ex As Exception
                     ' The status cell takes the exception message converted to a number, and the
                     ' later passes of this block are skipped.
-                    z.fd(32, 0) = CSng(Fix(CObj(ex.Message)))
+                    z.fd(32, 0) = CSng(If(IsNumeric(ex.Message), Fix(ex.Message), 1))
                 End Try
 
                 adapt_stol_d()
@@ -418,7 +418,7 @@ Partial Public Module mnd_module1
                 Try
                     calculate_x()
                 Catch ex As Exception
-                    z.fd(32, 0) = CSng(Fix(CObj(ex.Message)))
+                    z.fd(32, 0) = CSng(If(IsNumeric(ex.Message), Fix(ex.Message), 1))
                 End Try
 
 
@@ -569,8 +569,9 @@ Partial Public Module mnd_module1
 
             get_meteo_h = z
         Catch ex As Exception
-            ' On an exception, the table is returned as far as it was filled. The status cell may
-            ' still read 0 or -999.
+            ' On an exception, the table is returned as far as it was filled, with its code in the
+            ' status cell.
+            z.fd(32, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             get_meteo_h = z
         End Try
     End Function

@@ -208,9 +208,8 @@ ByVal Gh_yearX As Short) As mnd_class1.f39_15s
 
             Catch ex As Exception
                 ' The exception message is converted to a number and stored as the status code. A
-                ' message that is not numeric makes Fix raise, which lands in the outer Catch and
-                ' returns the table as filled so far.
-                fdexport.fd(0, 38) = Fix(ex.Message)
+                ' message that is not numeric gives status 1.
+                fdexport.fd(0, 38) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             End Try
 
             ' Column 37 holds two year ranges, in rows 0 to 1 and rows 2 to 3. Both pairs are
@@ -257,6 +256,7 @@ ByVal Gh_yearX As Short) As mnd_class1.f39_15s
             get_meteo_elranex3_m = fdexport
 
         Catch ex As Exception
+            fdexport.fd(0, 38) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             get_meteo_elranex3_m = fdexport
 
         End Try
@@ -422,7 +422,7 @@ ByVal randomseedX As Short) As mnd_class1.f15_15s
             Catch ex As Exception
                 ' Here only calculate_x is guarded, so the month loop below still runs after a
                 ' failure and copies whatever the arrays hold.
-                fdexport.fd(0, 14) = Fix(ex.Message)
+                fdexport.fd(0, 14) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             End Try
             ' Months fill columns 0 to 11. Column 12 stays -999, column 13 holds the year ranges,
             ' and column 14 holds the status and yearly values.
@@ -488,6 +488,7 @@ ByVal randomseedX As Short) As mnd_class1.f15_15s
             fdexport.fd(14, 14) = SHF
             get_meteo_elranex_m = fdexport
         Catch ex As Exception
+            fdexport.fd(0, 14) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             get_meteo_elranex_m = fdexport
 
         End Try

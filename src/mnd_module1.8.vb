@@ -157,13 +157,13 @@ Partial Public Module mnd_module1
                 End If
             End If
 
-            ' The exception message from calculate_x is read as a numeric error code. The daily
-            ' loop still runs after it.
+            ' The exception message from calculate_x is read as a numeric error code (1 when it is
+            ' not a number). The daily loop still runs after it.
             mydat.fd(0, 366) = 0 ' Startwert Error
             Try
                 calculate_x()
             Catch ex As Exception
-                mydat.fd(0, 366) = Fix(ex.Message)
+                mydat.fd(0, 366) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             End Try
 
 
@@ -307,8 +307,9 @@ Partial Public Module mnd_module1
 
         Catch ex As Exception
 
-            ' A failure here returns the partly filled array, and cells not yet written still hold
-            ' -999.
+            ' A failure here returns the partly filled array with its code, and cells not yet
+            ' written still hold -999.
+            mydat.fd(0, 366) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             Return mydat
         End Try
 

@@ -181,9 +181,9 @@ Partial Module mnd_module1
 
                 Catch ex As Exception
                     ' Status 0 means the generators ran. Otherwise the status becomes the integer
-                    ' part of the exception message, and the minute loop below still runs on
-                    ' whatever the generators produced.
-                    mnd.fd(0, 525601) = Fix(ex.Message)
+                    ' part of the exception message (1 when it is not a number), and the minute
+                    ' loop below still runs on whatever the generators produced.
+                    mnd.fd(0, 525601) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
                 End Try
 
                 '=======================================================
@@ -396,7 +396,8 @@ Partial Module mnd_module1
             Return mnd
 
         Catch ex As Exception
-            ' Returns what was filled before the failure. Unfilled slots keep -999.
+            ' Returns what was filled before the failure, with its code. Unfilled slots keep -999.
+            mnd.fd(0, 525601) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             Return mnd
         End Try
     End Function

@@ -298,7 +298,7 @@ Partial Public Module mnd_module1
             Else
 
                 ' The ID is compared as a number. A non-numeric ID throws here, and the outer
-                ' Catch then returns the table with its error cell still at -999.
+                ' Catch then returns the table with its error cell at 1.
                 If SIndex > (100) Then  'import station
                     If stypt <= 0 Then STyp = 3
                     read_wmonr() 'import WMO - station
@@ -439,7 +439,7 @@ Partial Public Module mnd_module1
                 Next i
 
             Catch ex As Exception
-                fs.fd(0, 1231) = Fix(ex.Message)
+                fs.fd(0, 1231) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             End Try
 
             floop = -(1)
@@ -524,8 +524,8 @@ Partial Public Module mnd_module1
             Return fs
 
         Catch ex As Exception
-            ' Returns the table as far as it was filled, with the error cell left at its last
-            ' value.
+            ' Returns the table as far as it was filled, with the error code in its error cell.
+            fs.fd(0, 1231) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             Return fs
         End Try
 
