@@ -191,19 +191,17 @@ Partial Public Module mnd_module1
                     Next hi
                 Next dofm
             Next l
-            ' Both period pairs follow Period_Adaption. Rows 2 and 3 do not read Period_AdaptionR,
-            ' so they can differ from beginnPG and endPG.
+            ' Rows 0 and 1 follow Period_Adaption, rows 2 and 3 the radiation period beginnPG to
+            ' endPG.
             If Period_Adaption = 0 Then
                 fdx.fd(0, 8760) = 1961
                 fdx.fd(1, 8760) = 1990
-                fdx.fd(2, 8760) = 1961
-                fdx.fd(3, 8760) = 1990
             Else
                 fdx.fd(0, 8760) = 2000
                 fdx.fd(1, 8760) = 2009
-                fdx.fd(2, 8760) = 1986
-                fdx.fd(3, 8760) = 2005
             End If
+            fdx.fd(2, 8760) = beginnPG
+            fdx.fd(3, 8760) = endPG
             fdx.fd(1, 8761) = bgi(12)
             fdx.fd(2, 8761) = ddi(12)
             fdx.fd(3, 8761) = ffi(12)
@@ -410,14 +408,12 @@ Partial Public Module mnd_module1
             If Period_Adaption = 0 Then
                 fdx.fd(0, 26280) = 1961
                 fdx.fd(1, 26280) = 1990
-                fdx.fd(2, 26280) = 1961
-                fdx.fd(3, 26280) = 1990
             Else
                 fdx.fd(0, 26280) = 2000
                 fdx.fd(1, 26280) = 2009
-                fdx.fd(2, 26280) = 1986
-                fdx.fd(3, 26280) = 2005
             End If
+            fdx.fd(2, 26280) = beginnPG
+            fdx.fd(3, 26280) = endPG
             ' The yearly sums are read from the module arrays after the last calculate_x, so they
             ' describe the third year only.
             fdx.fd(1, 26281) = bgi(12)
@@ -475,10 +471,9 @@ Partial Public Module mnd_module1
         outputdir = datadir
         horiname = ""
 
-        ' Both switches are 0, so column 8760 always receives 1961 and 1990. The begin and end
-        ' years below are set independently of these switches.
-        Period_Adaption = 0
-        Period_AdaptionR = 0
+        ' Both switches are 1, the periods 2000 - 2009 and 1986 - 2005 set below.
+        Period_Adaption = 1
+        Period_AdaptionR = 1
 
         Dim fdx As mnd_class1.f8762_6s
         Try
@@ -571,14 +566,12 @@ Partial Public Module mnd_module1
             If Period_Adaption = 0 Then
                 fdx.fd(0, 8760) = 1961
                 fdx.fd(1, 8760) = 1990
-                fdx.fd(2, 8760) = 1961
-                fdx.fd(3, 8760) = 1990
             Else
                 fdx.fd(0, 8760) = 2000
                 fdx.fd(1, 8760) = 2009
-                fdx.fd(2, 8760) = 1986
-                fdx.fd(3, 8760) = 2005
             End If
+            fdx.fd(2, 8760) = beginnPG
+            fdx.fd(3, 8760) = endPG
             ' Sums sit in rows 1..5 for hour rows 0..4. Albedo has no sum, and row 0 keeps the
             ' error code.
             fdx.fd(1, 8761) = ghi(12)

@@ -426,14 +426,12 @@ Partial Public Module mnd_module1
                 If Period_Adaption = 0 Then
                     ret.fd(0, 527040) = 1961
                     ret.fd(1, 527040) = 1990
-                    ret.fd(2, 527040) = 1961
-                    ret.fd(3, 527040) = 1990
                 Else
                     ret.fd(0, 527040) = 2000
                     ret.fd(1, 527040) = 2009
-                    ret.fd(2, 527040) = 1986
-                    ret.fd(3, 527040) = 2005
                 End If
+                ret.fd(2, 527040) = beginnPG
+                ret.fd(3, 527040) = endPG
             Else 'to be set
                 ret.fd(0, 527040) = beginnPT 'year
                 ret.fd(1, 527040) = endPT

@@ -431,14 +431,13 @@ Partial Public Module mnd_module1
             If globaldefinitions.STyp = 3 Or globaldefinitions.STyp = 10 Then
                 fd_anschluss.fd(29, 1) = beginnPT : fd_anschluss.fd(29, 2) = endPT : fd_anschluss.fd(29, 3) = beginnPG : fd_anschluss.fd(29, 4) = endPG
             ElseIf globaldefinitions.STyp = 5 Then
-                ' For STyp 5 these fixed years are reported instead of beginnPG/endPG. With
-                ' adaption 0 the reported radiation period is 1961-1990, while 1981-1990 was set
-                ' above.
+                ' For STyp 5 fixed temperature years are reported instead of beginnPT/endPT.
                 If globaldefinitions.Period_Adaption = 0 Then
-                    fd_anschluss.fd(29, 1) = 1961 : fd_anschluss.fd(29, 2) = 1990 : fd_anschluss.fd(29, 3) = 1961 : fd_anschluss.fd(29, 4) = 1990
+                    fd_anschluss.fd(29, 1) = 1961 : fd_anschluss.fd(29, 2) = 1990
                 Else
-                    fd_anschluss.fd(29, 1) = 2000 : fd_anschluss.fd(29, 2) = 2009 : fd_anschluss.fd(29, 3) = 1986 : fd_anschluss.fd(29, 4) = 2005
+                    fd_anschluss.fd(29, 1) = 2000 : fd_anschluss.fd(29, 2) = 2009
                 End If
+                fd_anschluss.fd(29, 3) = beginnPG : fd_anschluss.fd(29, 4) = endPG
             Else
                 fd_anschluss.fd(29, 1) = beginnPT : fd_anschluss.fd(29, 2) = endPT : fd_anschluss.fd(29, 3) = beginnPG : fd_anschluss.fd(29, 4) = endPG
             End If

@@ -423,19 +423,17 @@ Partial Public Module mnd_module1
                 Meteo_dat_70.fd(20, 3) = beginnPG
                 Meteo_dat_70.fd(20, 4) = endPG
             ElseIf STyp = 5 Then
-                ' For type 5 stations, the reported periods depend only on Period_Adaption and not
-                ' on the bounds set above.
+                ' For type 5 stations, the reported temperature period depends only on
+                ' Period_Adaption and not on the bounds set above.
                 If Period_Adaption = False Then
                     Meteo_dat_70.fd(20, 1) = 1961
                     Meteo_dat_70.fd(20, 2) = 1990
-                    Meteo_dat_70.fd(20, 3) = 1961
-                    Meteo_dat_70.fd(20, 4) = 1990
                 Else
                     Meteo_dat_70.fd(20, 1) = 2000
                     Meteo_dat_70.fd(20, 2) = 2009
-                    Meteo_dat_70.fd(20, 3) = 1986
-                    Meteo_dat_70.fd(20, 4) = 2005
                 End If
+                Meteo_dat_70.fd(20, 3) = beginnPG
+                Meteo_dat_70.fd(20, 4) = endPG
             Else
                 Meteo_dat_70.fd(20, 1) = beginnPT
                 Meteo_dat_70.fd(20, 2) = endPT

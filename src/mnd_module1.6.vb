@@ -508,7 +508,7 @@ Partial Public Module mnd_module1
             Dhli(12) /= 12
 
             ' Cells 1 to 4 of row 32 hold the temperature and radiation period years. STyp 5
-            ' always reports fixed pairs chosen by Period_Adaption.
+            ' reports a fixed temperature pair chosen by Period_Adaption.
             If globaldefinitions.STyp = 3 Or globaldefinitions.STyp = 10 Then
                 z.fd(32, 1) = beginnPT
                 z.fd(32, 2) = endPT
@@ -518,14 +518,12 @@ Partial Public Module mnd_module1
                 If globaldefinitions.Period_Adaption = 0 Then
                     z.fd(32, 1) = 1961
                     z.fd(32, 2) = 1990
-                    z.fd(32, 3) = 1961
-                    z.fd(32, 4) = 1990
                 Else
                     z.fd(32, 1) = 2000
                     z.fd(32, 2) = 2009
-                    z.fd(32, 3) = 1986
-                    z.fd(32, 4) = 2005
                 End If
+                z.fd(32, 3) = beginnPG
+                z.fd(32, 4) = endPG
             Else
                 z.fd(32, 1) = beginnPT
                 z.fd(32, 2) = endPT

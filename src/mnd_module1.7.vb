@@ -212,20 +212,17 @@ ByVal Gh_yearX As Short) As mnd_class1.f39_15s
                 fdexport.fd(0, 38) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
             End Try
 
-            ' Column 37 holds two year ranges, in rows 0 to 1 and rows 2 to 3. Both pairs are
-            ' chosen by Period_Adaption alone.
+            ' Column 37 holds two year ranges: the temperature period in rows 0 to 1, chosen by
+            ' Period_Adaption, and the radiation period in rows 2 to 3.
             If Period_Adaption = 0 Then
                 fdexport.fd(0, 37) = 1961
                 fdexport.fd(1, 37) = 1990
-                fdexport.fd(2, 37) = 1961
-                fdexport.fd(3, 37) = 1990
             Else
                 fdexport.fd(0, 37) = 2000
                 fdexport.fd(1, 37) = 2009
-                fdexport.fd(2, 37) = 1986
-                fdexport.fd(3, 37) = 2005
-
             End If
+            fdexport.fd(2, 37) = beginnPG
+            fdexport.fd(3, 37) = endPG
             ' The yearly cells (index 12) are read after the loop, so they hold whatever the last
             ' calculate_x call left, which is the seed 3 run. The rows here sit one below the
             ' monthly rows because row 0 of column 38 is the status code.
@@ -459,14 +456,12 @@ ByVal randomseedX As Short) As mnd_class1.f15_15s
             If Period_Adaption = 0 Then
                 fdexport.fd(0, 13) = 1961
                 fdexport.fd(1, 13) = 1990
-                fdexport.fd(2, 13) = 1961
-                fdexport.fd(3, 13) = 1990
             Else
                 fdexport.fd(0, 13) = 2000
                 fdexport.fd(1, 13) = 2009
-                fdexport.fd(2, 13) = 1986
-                fdexport.fd(3, 13) = 2005
             End If
+            fdexport.fd(2, 13) = beginnPG
+            fdexport.fd(3, 13) = endPG
 
             fdexport.fd(1, 14) = bgi(12)
             fdexport.fd(2, 14) = ddi(12)

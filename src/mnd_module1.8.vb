@@ -268,14 +268,12 @@ Partial Public Module mnd_module1
             If Period_Adaption = 0 Then
                 mydat.fd(0, 365) = 1961
                 mydat.fd(1, 365) = 1990
-                mydat.fd(2, 365) = 1961
-                mydat.fd(3, 365) = 1990
             Else
                 mydat.fd(0, 365) = 2000
                 mydat.fd(1, 365) = 2009
-                mydat.fd(2, 365) = 1986
-                mydat.fd(3, 365) = 2005
             End If
+            mydat.fd(2, 365) = beginnPG
+            mydat.fd(3, 365) = endPG
 
             'Gesamtjahr
 

@@ -358,14 +358,12 @@ Partial Module mnd_module1
                 If Period_Adaption = 0 Then
                     mnd.fd(0, 525600) = 1961
                     mnd.fd(1, 525600) = 1990
-                    mnd.fd(2, 525600) = 1961
-                    mnd.fd(3, 525600) = 1990
                 Else
                     mnd.fd(0, 525600) = 2000
                     mnd.fd(1, 525600) = 2009
-                    mnd.fd(2, 525600) = 1986
-                    mnd.fd(3, 525600) = 2005
                 End If
+                mnd.fd(2, 525600) = beginnPG
+                mnd.fd(3, 525600) = endPG
                 ' append annualmean values
                 mnd.fd(1, 525601) = bgi(12)
                 mnd.fd(2, 525601) = ddi(12)             'wind direction

@@ -462,14 +462,12 @@ Partial Public Module mnd_module1
                 If Period_Adaption = 0 Then
                     fs.fd(0, 1230) = 1961
                     fs.fd(1, 1230) = 1990
-                    fs.fd(2, 1230) = 1961
-                    fs.fd(3, 1230) = 1990
                 Else
                     fs.fd(0, 1230) = 2000
                     fs.fd(1, 1230) = 2009
-                    fs.fd(2, 1230) = 1986
-                    fs.fd(3, 1230) = 2005
                 End If
+                fs.fd(2, 1230) = beginnPG
+                fs.fd(3, 1230) = endPG
             Else
                 fs.fd(0, 1230) = beginnPT
                 fs.fd(1, 1230) = endPT
