@@ -412,16 +412,6 @@ Module Chain_algorithms
             Next
         Next
 
-        ' Ein Jahr mit 365 Tagen geht in Tag 365 wieder in Tag 0 ueber (naechste Stunde nach dem 31.12.)
-        If ndays = 365 Then
-            For Each a As Single(,) In {ta, td, ff, dd, prs, ppt, bew, ghlum, iru, ird}
-                For h As Integer = 0 To 23
-                    a(365, h) = a(0, h)
-                Next
-            Next
-            Array.Copy(snt, 0, snt, 8760, 24)
-        End If
-
         ' Monats- und Tageswerte (Index 12: Mittel, Summe fuer ppi und sdi; minti/maxti des Jahres)
         For m As Integer = 0 To 12
             ghmonth(m) = 0 : DhMonth(m) = 0 : BmMonth(m) = 0 : ghhmonth(m) = 0 : dhhmonth(m) = 0 : bgi(m) = 0 : bkmonth(m) = 0

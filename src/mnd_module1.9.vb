@@ -212,10 +212,10 @@ Partial Module mnd_module1
                                 ghlumx = ghlum(dofy, hi + 1)
                                 dirx = snt(nh + 1)
                             Else
-                                ' Past day index 364 there is no next day, so the current hour
-                                ' stands in for the next one. The second half-hour then stays
-                                ' flat.
-                                If dofy < 365 Then
+                                ' Day index 364 is the last day and has no next day, so the
+                                ' current hour stands in for the next one. The second half-hour
+                                ' then stays flat.
+                                If dofy < 364 Then
                                     taminx = ta(dofy + 1, 0)
                                     ff_next = ff(dofy + 1, 0)
                                     detraxx = td(dofy + 1, 0)
@@ -304,7 +304,7 @@ Partial Module mnd_module1
                                     ghlum_act = (mntx - 30) / 60 * (ghlumx - ghlum(dofy, hi)) + ghlum(dofy, hi)
                                     ' Wind direction is not interpolated. Each half-hour takes a
                                     ' whole neighbouring hour's direction.
-                                    tminx = ddy
+                                    tminx = stx
                                     tgm = (mntx - 30) / 60 * (dirx - snt(nh)) + snt(nh)
                                 Else
                                     ' Before minute 30 the line runs back toward the previous
@@ -319,7 +319,7 @@ Partial Module mnd_module1
                                     pptx = (mntx - 30) / 60 * (ppt(dofy, hi) - ppt_pre) + ppt(dofy, hi)
                                     zeit = (mntx - 30) / 60 * (bew(dofy, hi) - zeitWIS) + bew(dofy, hi)
                                     ghlum_act = (mntx - 30) / 60 * (ghlum(dofy, hi) - ghlum_pre) + ghlum(dofy, hi)
-                                    tminx = stx
+                                    tminx = ddy
                                     tgm = (mntx - 30) / 60 * (snt(nh) - dir_pre) + snt(nh)
                                 End If
 
