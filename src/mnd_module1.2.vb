@@ -288,8 +288,8 @@ Partial Public Module mnd_module1
 
             'yearx
             yearx = yearxX
-            ' Any year divisible by 4 is treated as a leap year.
-            If yearx Mod 4 = 0 Then
+            ' A year divisible by 4 is a leap year, a century year only when divisible by 400.
+            If yearx Mod 4 = 0 And (yearx Mod 100 <> 0 Or yearx Mod 400 = 0) Then
                 For m = 0 To 13
                     sy(m) = 1 'schaltjahr
                 Next

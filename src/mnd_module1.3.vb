@@ -291,9 +291,9 @@ Partial Public Module mnd_module1
             globaldefinitions.STypProv = globaldefinitions.STyp
 
             globaldefinitions.yearx = yearxX
-            ' Every year divisible by 4 counts as a leap year, century years included. A non-leap
-            ' year fills 365 * 24 = 8760 columns, so columns 8760-8783 of rows 0-29 keep -999.
-            If globaldefinitions.yearx Mod 4 = 0 Then
+            ' Every year divisible by 4 counts as a leap year, century years only when divisible by
+            ' 400. A non-leap year fills 365 * 24 = 8760 columns, so columns 8760-8783 keep -999.
+            If globaldefinitions.yearx Mod 4 = 0 And (globaldefinitions.yearx Mod 100 <> 0 Or globaldefinitions.yearx Mod 400 = 0) Then
                 For i = 0 To 13
                     globaldefinitions.sy(i) = 1
                 Next

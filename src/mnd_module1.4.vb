@@ -289,9 +289,9 @@ Partial Public Module mnd_module1
             SIndexProv = SIndex
             STypProv = STyp
             yearx = yearxX 'set year for data series
-            ' Every year divisible by 4 is treated as a leap year here, and sy then selects the
-            ' leap-year column for all months.
-            If yearx Mod 4 = 0 Then
+            ' Every year divisible by 4 is treated as a leap year here, a century year only when
+            ' divisible by 400, and sy then selects the leap-year column for all months.
+            If yearx Mod 4 = 0 And (yearx Mod 100 <> 0 Or yearx Mod 400 = 0) Then
                 For iidx = 0 To 13
                     sy(iidx) = 1
                 Next iidx

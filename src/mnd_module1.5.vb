@@ -206,9 +206,9 @@ Partial Public Module mnd_module1
             SIndexProv = SIndex
             STypProv = Styp
             yearx = CShort(yearxX)
-            ' Every year divisible by 4 is treated as a leap year. sy selects the matching column
-            ' of tnr.
-            If yearx Mod 4 = 0 Then
+            ' Every year divisible by 4 is treated as a leap year, a century year only when
+            ' divisible by 400. sy selects the matching column of tnr.
+            If yearx Mod 4 = 0 And (yearx Mod 100 <> 0 Or yearx Mod 400 = 0) Then
                 For i = 0 To 13
                     sy(i) = 1
                 Next i

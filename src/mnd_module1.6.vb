@@ -292,9 +292,9 @@ Partial Public Module mnd_module1
             globaldefinitions.SIndexProv = globaldefinitions.SIndex
             globaldefinitions.STypProv = globaldefinitions.STyp
             globaldefinitions.yearx = yearxX
-            ' Any year divisible by 4 selects year type 1 for every month. All other years select
-            ' type 0.
-            If globaldefinitions.yearx Mod 4 = 0 Then
+            ' A leap year (divisible by 4, a century year only by 400) selects year type 1 for
+            ' every month. All other years select type 0.
+            If globaldefinitions.yearx Mod 4 = 0 And (globaldefinitions.yearx Mod 100 <> 0 Or globaldefinitions.yearx Mod 400 = 0) Then
                 For j = 0 To 13
                     globaldefinitions.sy(j) = 1
                 Next

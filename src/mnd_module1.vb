@@ -312,8 +312,8 @@ Partial Public Module mnd_module1
             STypProv = STyp
             yearx = yearxX
 
-            ' Any year divisible by 4 adds one day to all 14 entries.
-            If yearx Mod (4) = 0 Then '4 - year
+            ' A leap year (divisible by 4, a century year only by 400) adds one day to all 14 entries.
+            If yearx Mod (4) = 0 And (yearx Mod 100 <> 0 Or yearx Mod 400 = 0) Then '4 - year
                 For i = 0 To 13 ' Month, 0 to 11 and 12 for YSUM
                     sy(i) = +1
                 Next i
