@@ -24,7 +24,7 @@ Partial Public Module mnd_module1
             ret.Initialize()
 
             'init return array
-            For min = 0 To 8
+            For min = 0 To 9
                 ' This runs to 527042 so the two trailer columns start as -999, like every minute
                 ' slot.
                 For h = 0 To 527042

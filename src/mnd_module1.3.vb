@@ -27,7 +27,7 @@ Partial Public Module mnd_module1
         Try
             fd_anschluss.Initialize()
             ' -999 marks cells that were not computed.
-            For i = 0 To 29
+            For i = 0 To 30
                 For j = 0 To 8783
                     fd_anschluss.fd(i, j) = -999
                 Next

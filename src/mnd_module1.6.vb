@@ -29,9 +29,9 @@ Partial Public Module mnd_module1
 
         Try
             z.Initialize()
-            ' Rows 0 to 33 start at -999, so any hour the day loop does not reach stays marked as
+            ' Rows 0 to 35 start at -999, so any hour the day loop does not reach stays marked as
             ' missing. In a 365-day year that is the last 24 columns.
-            For j = 0 To 33
+            For j = 0 To 35
                 For k = 0 To 8783
                     z.fd(j, k) = -999
                 Next

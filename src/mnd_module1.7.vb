@@ -480,6 +480,7 @@ ByVal randomseedX As Short) As mnd_class1.f15_15s
             fdexport.fd(10, 14) = ghlumm(12)
             fdexport.fd(11, 14) = irumon(12)
             fdexport.fd(12, 14) = irdmon(12)
+            fdexport.fd(13, 14) = snowmon(12)
             fdexport.fd(14, 14) = SHF
             get_meteo_elranex_m = fdexport
         Catch ex As Exception
