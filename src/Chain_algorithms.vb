@@ -234,7 +234,7 @@ Module Chain_algorithms
                 Next
             End If
 
-            ' Diffus (gdif), bei dhimp auf dhi skaliert; Direktnormal und -horizontal
+            ' Diffus (gdif), bei Import (STyp 7, dhimp) auf dhi skaliert; Direktnormal und -horizontal
             For d As Integer = d1 To d2
                 For h As Integer = 0 To 23
                     UseSun(d, h)
@@ -246,7 +246,7 @@ Module Chain_algorithms
             For d As Integer = d1 To d2
                 For h As Integer = 0 To 23
                     UseSun(d, h)
-                    If dhimp And dsum > 0 Then dh(d, h) = Min(Gh(d, h), dh(d, h) * dhi(m) * (d2 - d1 + 1) * 24 / dsum)
+                    If STyp = 7 And dhimp And dsum > 0 Then dh(d, h) = Min(Gh(d, h), dh(d, h) * dhi(m) * (d2 - d1 + 1) * 24 / dsum)
                     If STyp <> 6 Then Bm(d, h) = If(sinhs > 0.01, Min((Gh(d, h) - dh(d, h)) / Max(sinhs, 0.01), I0(d) * sunpart), 0)
                     BMh(d, h) = Min(Gh(d, h), Bm(d, h) * Max(sinhs, 0))
                     dh(d, h) = Gh(d, h) - BMh(d, h)
@@ -275,7 +275,7 @@ Module Chain_algorithms
             Dim fsum As Double = 0
             For d As Integer = d1 To d2
                 taday(d) += tm(m) - tsum / nd
-                Dim range As Double = If(imp_tdist, tddmax(m) - tddmin(m), 3 + 14 * ktdy(d))
+                Dim range As Double = If(STyp = 7 And imp_tdist, tddmax(m) - tddmin(m), 3 + 14 * ktdy(d))
                 tamaxday(d) = taday(d) + range / 2
                 taminday(d) = taday(d) - range / 2
                 zf = 0.6 * zf + 0.8 * Gauss()

@@ -217,7 +217,8 @@ Partial Public Module mnd_module1
                 End If
                 globaldefinitions.imp_rd = True
                 For m = 0 To 11
-                    If Impdata.fd(5, m) <= 0 Then
+                    ' Zero is allowed: a month may have no precipitation days.
+                    If Impdata.fd(5, m) < 0 Then
                         globaldefinitions.imp_rd = False
                     End If
                 Next
