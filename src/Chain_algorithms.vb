@@ -155,6 +155,11 @@ Module Chain_algorithms
         Return Tracked(bn, dhx, g, rho, cth, If(cth > 0, (sinhs - p * au) / Max(cth, 0.000001), 1))
     End Function
 
+    ''' <summary>Status of a failed run: the number in the exception's message (calculate_x throws 21, 22), 1 when it holds none.</summary>
+    Public Function ErrorCode(ByVal ex As Exception) As Single
+        Return If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+    End Function
+
     ''' <summary>
     ''' Generates one year (yearx, leap flags sy) of hourly values for the site from its monthly
     ''' values (ghiori/ttiori for STyp 5, else ghi/tti) and turbidity tli; deterministic for one

@@ -151,7 +151,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' A numeric exception message becomes the error code, and Fix drops any fraction.
                 ' Any other message gives code 1.
-                fdx.fd(0, 8761) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+                fdx.fd(0, 8761) = ErrorCode(ex)
             End Try
             Dim uu As Long = -1
             For l As Short = 0 To 11
@@ -222,7 +222,7 @@ Partial Public Module mnd_module1
 
             Return fdx
         Catch ex As Exception
-            fdx.fd(0, 8761) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            fdx.fd(0, 8761) = ErrorCode(ex)
             Return fdx
         End Try
     End Function
@@ -403,7 +403,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' A failure in any year stops the remaining years. Hours already written keep
                 ' their values and the rest stay -999. A message that is not a number gives code 1.
-                fdx.fd(0, 26281) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+                fdx.fd(0, 26281) = ErrorCode(ex)
             End Try
             If Period_Adaption = 0 Then
                 fdx.fd(0, 26280) = 1961
@@ -436,7 +436,7 @@ Partial Public Module mnd_module1
 
             Return fdx
         Catch ex As Exception
-            fdx.fd(0, 26281) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            fdx.fd(0, 26281) = ErrorCode(ex)
             Return fdx
         End Try
     End Function
@@ -545,7 +545,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                fdx.fd(0, 8761) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+                fdx.fd(0, 8761) = ErrorCode(ex)
             End Try
             Dim uu As Long = -1
             For l As Short = 0 To 11
@@ -582,7 +582,7 @@ Partial Public Module mnd_module1
 
             Return fdx
         Catch ex As Exception
-            fdx.fd(0, 8761) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            fdx.fd(0, 8761) = ErrorCode(ex)
             Return fdx
         End Try
     End Function

@@ -377,7 +377,7 @@ Partial Public Module mnd_module1
             Catch error00 As Exception
                 ' The exception message is converted to a number and stored as the status. A
                 ' non-numeric message gives status 1.
-                ret.fd(0, 527041) = If(IsNumeric(error00.Message), Fix(error00.Message), 1)
+                ret.fd(0, 527041) = ErrorCode(error00)
             End Try
 
             ' min starts at -1 because it is increased before each write, so the first minute
@@ -480,7 +480,7 @@ Partial Public Module mnd_module1
             Return ret
 
         Catch ex As Exception
-            ret.fd(0, 527041) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            ret.fd(0, 527041) = ErrorCode(ex)
             Return ret
         End Try
 

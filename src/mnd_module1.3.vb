@@ -371,7 +371,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' Fix turns a numeric message into the code, for example "12.7" gives 12. A
                 ' non-numeric message gives code 1.
-                fd_anschluss.fd(29, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1) ' Fehlercode
+                fd_anschluss.fd(29, 0) = ErrorCode(ex) ' Fehlercode
             End Try
             Dim count As Long
             Dim ip As Short
@@ -476,7 +476,7 @@ Partial Public Module mnd_module1
         Catch ex As Exception
             ' Any exception after this point returns the table as filled so far, with its code in
             ' index 29/0.
-            fd_anschluss.fd(29, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            fd_anschluss.fd(29, 0) = ErrorCode(ex)
             get_meteo_gk4_h = fd_anschluss
         End Try
 

@@ -377,7 +377,7 @@ Partial Public Module mnd_module1
             Catch ex1 As Exception
                 ' The exception message is turned into a number and stored as the error code, or
                 ' 1 when it is not a number.
-                Meteo_dat_70.fd(20, 0) = If(IsNumeric(ex1.Message), Fix(ex1.Message), 1)
+                Meteo_dat_70.fd(20, 0) = ErrorCode(ex1)
             End Try
 
 
@@ -478,7 +478,7 @@ Partial Public Module mnd_module1
             Meteo_dat_70.fd(20, 407) = SHF
             Return Meteo_dat_70
         Catch ex As Exception
-            Meteo_dat_70.fd(20, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            Meteo_dat_70.fd(20, 0) = ErrorCode(ex)
             Return Meteo_dat_70
         End Try
 

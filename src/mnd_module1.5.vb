@@ -270,7 +270,7 @@ Partial Public Module mnd_module1
             Catch exx As Exception
                 ' The exception message is read as a number and truncated, e.g. "15.7" gives 15.
                 ' A message that is not a number gives 1.
-                nulls.fd(1, 0) = If(IsNumeric(exx.Message), Fix(exx.Message), 1)
+                nulls.fd(1, 0) = ErrorCode(exx)
             End Try
             ''write result to dataarray
             j = 0
@@ -289,7 +289,7 @@ Partial Public Module mnd_module1
 
             Return nulls
         Catch ex As Exception
-            nulls.fd(1, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            nulls.fd(1, 0) = ErrorCode(ex)
             Return nulls
         End Try
     End Function

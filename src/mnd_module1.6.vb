@@ -409,7 +409,7 @@ Partial Public Module mnd_module1
                 Catch ex As Exception
                     ' The status cell takes the exception message converted to a number, and the
                     ' later passes of this block are skipped.
-                    z.fd(32, 0) = CSng(If(IsNumeric(ex.Message), Fix(ex.Message), 1))
+                    z.fd(32, 0) = CSng(ErrorCode(ex))
                 End Try
 
                 adapt_stol_d()
@@ -418,7 +418,7 @@ Partial Public Module mnd_module1
                 Try
                     calculate_x()
                 Catch ex As Exception
-                    z.fd(32, 0) = CSng(If(IsNumeric(ex.Message), Fix(ex.Message), 1))
+                    z.fd(32, 0) = CSng(ErrorCode(ex))
                 End Try
 
 
@@ -569,7 +569,7 @@ Partial Public Module mnd_module1
         Catch ex As Exception
             ' On an exception, the table is returned as far as it was filled, with its code in the
             ' status cell.
-            z.fd(32, 0) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            z.fd(32, 0) = ErrorCode(ex)
             get_meteo_h = z
         End Try
     End Function

@@ -209,7 +209,7 @@ ByVal Gh_yearX As Short) As mnd_class1.f39_15s
             Catch ex As Exception
                 ' The exception message is converted to a number and stored as the status code. A
                 ' message that is not numeric gives status 1.
-                fdexport.fd(0, 38) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+                fdexport.fd(0, 38) = ErrorCode(ex)
             End Try
 
             ' Column 37 holds two year ranges: the temperature period in rows 0 to 1, chosen by
@@ -253,7 +253,7 @@ ByVal Gh_yearX As Short) As mnd_class1.f39_15s
             get_meteo_elranex3_m = fdexport
 
         Catch ex As Exception
-            fdexport.fd(0, 38) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            fdexport.fd(0, 38) = ErrorCode(ex)
             get_meteo_elranex3_m = fdexport
 
         End Try
@@ -419,7 +419,7 @@ ByVal randomseedX As Short) As mnd_class1.f15_15s
             Catch ex As Exception
                 ' Here only calculate_x is guarded, so the month loop below still runs after a
                 ' failure and copies whatever the arrays hold.
-                fdexport.fd(0, 14) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+                fdexport.fd(0, 14) = ErrorCode(ex)
             End Try
             ' Months fill columns 0 to 11. Column 12 stays -999, column 13 holds the year ranges,
             ' and column 14 holds the status and yearly values.
@@ -484,7 +484,7 @@ ByVal randomseedX As Short) As mnd_class1.f15_15s
             fdexport.fd(14, 14) = SHF
             get_meteo_elranex_m = fdexport
         Catch ex As Exception
-            fdexport.fd(0, 14) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            fdexport.fd(0, 14) = ErrorCode(ex)
             get_meteo_elranex_m = fdexport
 
         End Try

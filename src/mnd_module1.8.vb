@@ -163,7 +163,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                mydat.fd(0, 366) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+                mydat.fd(0, 366) = ErrorCode(ex)
             End Try
 
 
@@ -307,7 +307,7 @@ Partial Public Module mnd_module1
 
             ' A failure here returns the partly filled array with its code, and cells not yet
             ' written still hold -999.
-            mydat.fd(0, 366) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            mydat.fd(0, 366) = ErrorCode(ex)
             Return mydat
         End Try
 

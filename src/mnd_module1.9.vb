@@ -183,7 +183,7 @@ Partial Module mnd_module1
                     ' Status 0 means the generators ran. Otherwise the status becomes the integer
                     ' part of the exception message (1 when it is not a number), and the minute
                     ' loop below still runs on whatever the generators produced.
-                    mnd.fd(0, 525601) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+                    mnd.fd(0, 525601) = ErrorCode(ex)
                 End Try
 
                 '=======================================================
@@ -395,7 +395,7 @@ Partial Module mnd_module1
 
         Catch ex As Exception
             ' Returns what was filled before the failure, with its code. Unfilled slots keep -999.
-            mnd.fd(0, 525601) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            mnd.fd(0, 525601) = ErrorCode(ex)
             Return mnd
         End Try
     End Function

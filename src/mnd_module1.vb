@@ -439,7 +439,7 @@ Partial Public Module mnd_module1
                 Next i
 
             Catch ex As Exception
-                fs.fd(0, 1231) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+                fs.fd(0, 1231) = ErrorCode(ex)
             End Try
 
             floop = -(1)
@@ -523,7 +523,7 @@ Partial Public Module mnd_module1
 
         Catch ex As Exception
             ' Returns the table as far as it was filled, with the error code in its error cell.
-            fs.fd(0, 1231) = If(IsNumeric(ex.Message), Fix(ex.Message), 1)
+            fs.fd(0, 1231) = ErrorCode(ex)
             Return fs
         End Try
 
