@@ -102,8 +102,7 @@ ByVal Gh_yearX As Short) As mnd_class1.f39_15s
             FlNeigDeg = 0.0#
             check_orientation()
 
-            Dim tlmon As Single
-            tlmon = TLxx_lr(datadir, 12, latitude, longitude)
+            TLxx_lr(datadir, 12, latitude, longitude)
             scenX = 0
             ' Period selectors outside 0 to 1 fall back to 1, the later reference periods.
             If period_GHX >= 0 And period_GHX <= 1 Then
@@ -353,8 +352,7 @@ ByVal randomseedX As Short) As mnd_class1.f15_15s
             FlNeigDeg = 0.0#
             check_orientation()
 
-            Dim tlmon As Single
-            tlmon = TLxx_lr(datadir, 12, latitude, longitude)
+            TLxx_lr(datadir, 12, latitude, longitude)
             scenX = 0
             If period_GHX >= 0 And period_GHX <= 1 Then
                 Period_AdaptionR = period_GHX

@@ -86,8 +86,7 @@ Partial Public Module mnd_module1
             Call check_orientation()
 
 
-            Dim Turbd As Single
-            Turbd = TLxx_lr(datadir, 12, latitude, longitude)
+            TLxx_lr(datadir, 12, latitude, longitude)
 
             ''''''''' GH-Periode EXTREMWERTE
 

@@ -63,7 +63,6 @@ Partial Module mnd_module1
         Dim ghlumx, ghlum_pre, ghlum_act As Single
         Dim dirx, dir_pre, tgm As Single
         Dim mnd As mnd_class1.f525602_15s   'Precipitation in this function is disabled (-999.0)
-        Dim tzonem As Single
         '-------------------------------
         Try
             'definitions
@@ -106,7 +105,7 @@ Partial Module mnd_module1
                 FlNeigDeg = 0.0
 
                 check_orientation()          'Flexible Flaechen
-                tzonem = TLxx_lr(datadir, 12, latitude, longitude)
+                TLxx_lr(datadir, 12, latitude, longitude)
                 scenX = 0
                 ' Only 0 and 1 are accepted for the period selectors. Any other value falls back
                 ' to 1.

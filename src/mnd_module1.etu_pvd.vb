@@ -80,7 +80,7 @@ Partial Public Module mnd_module1
             FlAziDeg = 0
             FlNeigDeg = 0
             check_orientation()         'Kontrolle ob AzimWink, NeigWink in Ordnung
-            Dim romp As Single = Turbidity.TLxx_lr(datadir, 12, latitude, longitude)
+            Turbidity.TLxx_lr(datadir, 12, latitude, longitude)
             scenX = 0
             ' Values outside 0..1 fall back to 1. Here 0 selects the older reference years below
             ' and 1 the newer ones.
@@ -293,7 +293,7 @@ Partial Public Module mnd_module1
             FlAziDeg = 0
             FlNeigDeg = 0
             check_orientation()         'Kontrolle ob AzimWink, NeigWink in Ordnung
-            Dim romp As Single = Turbidity.TLxx_lr(datadir, 12, latitude, longitude)
+            Turbidity.TLxx_lr(datadir, 12, latitude, longitude)
             scenX = 0
             If period_GHX >= 0 And period_GHX <= 1 Then
                 Period_AdaptionR = period_GHX
@@ -514,7 +514,7 @@ Partial Public Module mnd_module1
             FlAziDeg = 0
             FlNeigDeg = 0
             check_orientation()         'Kontrolle ob AzimWink, NeigWink in Ordnung
-            Dim romp As Single = Turbidity.TLxx_lr(datadir, 12, latitude, longitude)  'Still a problem as function is not thread safe
+            Turbidity.TLxx_lr(datadir, 12, latitude, longitude)  'Still a problem as function is not thread safe
             scenX = 0
 
             beginnPT = 2000

@@ -17,7 +17,6 @@ Partial Public Module mnd_module1
     ''' </summary>
     Public Function get_meteo_gk4_h(ByVal ID As String, ByVal name As String, ByVal lat As Single, ByVal lon As Single, ByVal alt As Single, ByVal tzone As Single, ByVal lage As Short, ByVal Impdata As mnd_class1.impdata, ByVal datapath As String, ByVal outpath As String, ByVal tisys As Short, ByVal Horshave As Boolean, ByVal inclin As Short, ByVal azim As Short, ByVal albedoF As Single, ByVal stypt As Short, ByVal format As Short, ByVal tlvar As Boolean, ByVal tlmo() As Single, ByVal horname As String, ByVal scenario As Short, ByVal period_TTX As Short, ByVal period_GHX As Short, ByVal tilt_modelX As Short, ByVal diffuse_modelX As Short, ByVal gen_varianteX As Short, ByVal temp_varianteX As Short, ByVal Ta_WiMoX As Short, ByVal Ta_SoMoX As Short, ByVal Gh_WiMoX As Short, ByVal Gh_SoMoX As Short, ByVal Ta_extrX As Short, ByVal gh_extrX As Short, ByVal Ta_yearX As Short, ByVal Gh_yearX As Short, ByVal randomseedX As Short, ByVal imphname As String, ByVal yearxX As Short, ByVal izrmX As Single, ByVal astol As Boolean) As mnd_class1.f8784_31s
         ' Konstruktion einer Anschlusstabelle 30.09.2013
-        Dim ta_mon(12) As Single
         globaldefinitions.option_tmy3 = False
         Dim fd_anschluss As mnd_class1.f8784_31s
         fd_anschluss = New mnd_class1.f8784_31s
@@ -117,12 +116,11 @@ Partial Public Module mnd_module1
                 globaldefinitions.Fix_Albedo = -999
             End If
             globaldefinitions.TL_varied = tlvar
-            Dim tl_value As Single
             ' tlmo needs at least 13 elements, and element 12 decides the mode. At 0.5 or below,
             ' turbidity comes from the database. Otherwise tli refers to the caller's array
             ' itself, not a copy.
             If tlmo(12) <= 0.5 Then
-                tl_value = Turbidity.TLxx_lr(globaldefinitions.datadir, 12, globaldefinitions.latitude, globaldefinitions.longitude)
+                Turbidity.TLxx_lr(globaldefinitions.datadir, 12, globaldefinitions.latitude, globaldefinitions.longitude)
             Else
                 globaldefinitions.tli = tlmo
             End If
@@ -359,9 +357,7 @@ Partial Public Module mnd_module1
                 ElseIf horname = "-999" Then
                     ' no horizon
                 Else
-                    Dim Fname As String
-                    Fname = globaldefinitions.outputdir & horname
-                    horizont.HoriChoose(Fname)
+                    horizont.HoriChoose(globaldefinitions.outputdir & horname)
                 End If
             End If
             ' Interpolation
@@ -376,11 +372,8 @@ Partial Public Module mnd_module1
             Dim count As Long
             Dim ip As Short
             count = -1
-            ta_mon(12) = 0
             For ip = 0 To 11
-                ta_mon(ip) = 0
                 globaldefinitions.dpm = Sonne.DaysPerMonth(ip)
-                ta_mon(ip) = 0
                 For globaldefinitions.dofm = 0 To globaldefinitions.dpm - 1
                     ' tnr takes a 1-based month and the leap flag from sy, and gives the
                     ' day-of-year offset of that month.
@@ -425,10 +418,7 @@ Partial Public Module mnd_module1
                         fd_anschluss.fd(30, count) = globaldefinitions.albedo(globaldefinitions.dofy, globaldefinitions.hi)
                     Next
                 Next
-                ta_mon(ip) = ta_mon(ip) / (globaldefinitions.dpm * 24)
-                ta_mon(12) = ta_mon(12) + ta_mon(ip)
             Next
-            ta_mon(12) = ta_mon(12) / 12
             If globaldefinitions.STyp = 3 Or globaldefinitions.STyp = 10 Then
                 fd_anschluss.fd(29, 1) = beginnPT : fd_anschluss.fd(29, 2) = endPT : fd_anschluss.fd(29, 3) = beginnPG : fd_anschluss.fd(29, 4) = endPG
             ElseIf globaldefinitions.STyp = 5 Then
@@ -470,8 +460,6 @@ Partial Public Module mnd_module1
             fd_anschluss.fd(29, 406) = globaldefinitions.tt_dist_nearest_stats
             fd_anschluss.fd(29, 407) = globaldefinitions.SHF
             get_meteo_gk4_h = fd_anschluss
-            If outpath.Length > 0 Then
-            End If
 
         Catch ex As Exception
             ' Any exception after this point returns the table as filled so far, with its code in

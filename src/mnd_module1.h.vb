@@ -21,11 +21,9 @@ Partial Public Module mnd_module1
 
         'Berechnung mit konstanten Trueben, vorgegebener Albedo und Hangneigung
 
-        Dim Dhli(12) As Single
         Dim j As Long, k As Long, l As Short
         Dim z As mnd_class1.f8784_36s
         globaldefinitions.option_tmy3 = False
-        Dim tlyear As Single
 
         Try
             z.Initialize()
@@ -123,7 +121,7 @@ Partial Public Module mnd_module1
             ' tlmo must have at least 13 elements. Element 12 at or below 0.5 triggers a lookup
             ' through TLxx_lr. Otherwise the array is taken as given.
             If tlmo(12) <= 0.5 Then
-                tlyear = TLxx_lr(globaldefinitions.datadir, 12, globaldefinitions.latitude, globaldefinitions.longitude)
+                TLxx_lr(globaldefinitions.datadir, 12, globaldefinitions.latitude, globaldefinitions.longitude)
             Else
                 globaldefinitions.tli = tlmo
             End If
@@ -428,13 +426,10 @@ Partial Public Module mnd_module1
             ' column 0. The last written column is 8759 in a 365-day year and 8783 in a 366-day
             ' year.
             k = -1
-            Dhli(12) = 0
 
 
             For l = 0 To 11
-                Dhli(l) = 0
                 globaldefinitions.dpm = CShort(DaysPerMonth(l))
-                Dhli(l) = 0
 
                 For globaldefinitions.dofm = 0 To globaldefinitions.dpm - 1
                     ' Day of year is the day of month plus the month's starting offset from tnr,
@@ -466,8 +461,6 @@ Partial Public Module mnd_module1
                         Else
                             z.fd(6, k) = 0
                         End If
-                        ' Row 7 of this hour is added here before it is written on the next line.
-                        Dhli(l) = Dhli(l) + z.fd(7, k)
                         z.fd(7, k) = globaldefinitions.dhlum(globaldefinitions.dofy, globaldefinitions.hi)
                         z.fd(8, k) = globaldefinitions.bew(globaldefinitions.dofy, globaldefinitions.hi)
                         z.fd(9, k) = globaldefinitions.nnop(globaldefinitions.dofy, globaldefinitions.hi)
@@ -500,12 +493,7 @@ Partial Public Module mnd_module1
 
                     Next
                 Next
-                ' Monthly mean over all hours of the month. For example, a 28-day month divides by
-                ' 672.
-                Dhli(l) /= (globaldefinitions.dpm * 24)
-                Dhli(12) = Dhli(12) + Dhli(l)
             Next
-            Dhli(12) /= 12
 
             ' Cells 1 to 4 of row 32 hold the temperature and radiation period years. STyp 5
             ' reports a fixed temperature pair chosen by Period_Adaption.

@@ -129,7 +129,7 @@ Partial Public Module mnd_module1
             TL_varied = tlvar
             ' If the yearly slot tlmo(12) is 0.5 or less, the supplied monthly values are ignored.
             If tlmo(12) <= 0.5 Then
-                Dim tlt As Single = TLxx_lr(datadir, 12, latitude, longitude)
+                TLxx_lr(datadir, 12, latitude, longitude)
             Else
                 tli = tlmo
             End If
@@ -361,8 +361,7 @@ Partial Public Module mnd_module1
                 Else
                     ' The horizon file is looked up in the output directory, not the data
                     ' directory.
-                    Dim HorKomplett As String = outputdir & horname
-                    HoriChoose(HorKomplett)
+                    HoriChoose(outputdir & horname)
                 End If
             End If
 

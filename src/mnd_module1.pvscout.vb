@@ -25,8 +25,7 @@ Partial Public Module mnd_module1
         ByVal Ta_extrX As Short, ByVal gh_extrX As Short, ByVal Ta_yearX As Short, ByVal Gh_yearX As Short, _
         ByVal randomseedX As Short, ByVal imphname As String, ByVal yearxX As Short, ByVal izrmX As Single, _
         ByVal astol As Boolean) As f1232_168s
-        Dim errpos, errgen As Single
-        Dim i, floop As Long
+        Dim i As Long
         Dim m, z, j As Short
         Dim k As Short
 
@@ -131,7 +130,7 @@ Partial Public Module mnd_module1
             ' An index-12 value of 0.5 or less counts as missing. Otherwise tli refers to the
             ' caller's array, so tlmo needs at least 13 elements.
             If tlmo(12) <= 0.5 Then 'December-value missing
-                errgen = TLxx_lr(datadir, 12, latitude, longitude)
+                TLxx_lr(datadir, 12, latitude, longitude)
             Else
                 tli = tlmo
             End If
@@ -431,9 +430,6 @@ Partial Public Module mnd_module1
                         m = 15 * i + z
                         addup_galnelio(m) 'adds up radiation in the integral of one year
 
-                        ' Progress value from 50 to 100; at m=164 it gives 50+50*164/164 = 100.
-                        errpos = (50) + (50) * m / 164
-
                     Next z
 
                 Next i
@@ -441,8 +437,6 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 fs.fd(0, 1231) = ErrorCode(ex)
             End Try
-
-            floop = -(1)
 
             For i = 0 To 166
                 For m = 0 To (1229)

@@ -9,8 +9,6 @@ Partial Public Module mnd_module1
                                 Ta_WiMoX As Short, Ta_SoMoX As Short, Gh_WiMoX As Short, Gh_SoMoX As Short, _
                                 Ta_extrX As Short, gh_extrX As Short, Ta_yearX As Short, Gh_yearX As Short, _
                                 randomseedX As Short, imphname As String, yearxX As Short, izrmX As Single, astol As Boolean) As mnd_class1.f8784_21s
-        Dim f As Single
-        Dim arr(12) As Single
         Dim iz, ih As Long
         Dim m As Short
         Dim iidx As Long
@@ -123,7 +121,7 @@ Partial Public Module mnd_module1
             ' The annual slot tlmo(12) decides the source. At 0.5 or less the supplied monthly
             ' values are ignored and TLxx_lr is called instead.
             If tlmo(12) <= 0.5 Then
-                f = TLxx_lr(datadir, 12, latitude, longitude)
+                TLxx_lr(datadir, 12, latitude, longitude)
             Else
                 tli = tlmo
             End If
@@ -366,8 +364,7 @@ Partial Public Module mnd_module1
                 If horname = "auto" Then
                     calc_horizonline()
                 ElseIf horname <> "-999" Then
-                    Dim filename As String = outputdir & horname
-                    HoriChoose(filename)
+                    HoriChoose(outputdir & horname)
                 End If
             End If
 

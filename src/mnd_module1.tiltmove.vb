@@ -80,8 +80,7 @@ Partial Public Module mnd_module1
             If tlmo(12) <= 0.5 Then
                 ''global TLxx sind vorhanden
                 ''hier wird der Jahresmittelwert mit Monat 12 angesprochen
-                Dim tlYearMean As Single
-                tlYearMean = TLxx_lr(datadir, 12, latitude, longitude)
+                TLxx_lr(datadir, 12, latitude, longitude)
             Else : tli = tlmo
             End If
             Ta_WiMo = Ta_WiMoX : Ta_SoMo = Ta_SoMoX : Gh_WiMo = Gh_WiMoX : Gh_SoMo = Gh_SoMoX : Ta_extr = Ta_extrX : gh_extr = gh_extrX : Ta_year = Ta_yearX : Gh_year = Gh_yearX
