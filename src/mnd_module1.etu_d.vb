@@ -296,8 +296,8 @@ Partial Public Module mnd_module1
             mydat.fd(11, 366) = irumon(12)
             mydat.fd(12, 366) = irdmon(12)
 
-            ' CInt(True) is -1 in Visual Basic, so this cell is -1 or 0.
-            mydat.fd(14, 366) = CInt(SHF)
+            ' True is stored as -1, so this cell is -1 or 0.
+            mydat.fd(14, 366) = SHF
 
 
             Return mydat

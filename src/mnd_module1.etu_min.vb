@@ -382,8 +382,8 @@ Partial Module mnd_module1
                 mnd.fd(11, 525601) = irumon(12)          'infrared up (long wave)
                 mnd.fd(12, 525601) = irdmon(12)          'infrared down (long wave)
 
-                ' CSng(True) is -1, so this slot holds -1 or 0.
-                mnd.fd(14, 525601) = CSng(SHF)
+                ' True is stored as -1, so this slot holds -1 or 0.
+                mnd.fd(14, 525601) = SHF
                 Return mnd
 
             Else

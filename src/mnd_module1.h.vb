@@ -60,7 +60,7 @@ Partial Public Module mnd_module1
             DayNrofMonth_dll()
             ' A non-numeric ID throws here. The outer handler then returns the table with every
             ' cell still at -999 and status 1.
-            globaldefinitions.SIndex = CLng(ID)
+            globaldefinitions.SIndex = ID
             globaldefinitions.SName = name
             globaldefinitions.latitude = lat
             globaldefinitions.longitude = lon
@@ -80,9 +80,9 @@ Partial Public Module mnd_module1
             End If
 
             globaldefinitions.lokalProv = lage
-            ' CShort rounds to the nearest integer, with ties going to the even number: 2.5
-            ' becomes 2.
-            globaldefinitions.IZRMProv = CShort(izrmX)
+            ' IZRMProv is a Short, so izrmX is rounded to the nearest integer, with ties going to
+            ' the even number: 2.5 becomes 2.
+            globaldefinitions.IZRMProv = izrmX
             globaldefinitions.SHHIF = Horshave
             globaldefinitions.timesys = tisys
             'Flaechenazimut 
@@ -407,7 +407,7 @@ Partial Public Module mnd_module1
                 Catch ex As Exception
                     ' The status cell takes the exception message converted to a number, and the
                     ' later passes of this block are skipped.
-                    z.fd(32, 0) = CSng(ErrorCode(ex))
+                    z.fd(32, 0) = ErrorCode(ex)
                 End Try
 
                 adapt_stol_d()
@@ -416,7 +416,7 @@ Partial Public Module mnd_module1
                 Try
                     calculate_x()
                 Catch ex As Exception
-                    z.fd(32, 0) = CSng(ErrorCode(ex))
+                    z.fd(32, 0) = ErrorCode(ex)
                 End Try
 
 
@@ -429,12 +429,12 @@ Partial Public Module mnd_module1
 
 
             For l = 0 To 11
-                globaldefinitions.dpm = CShort(DaysPerMonth(l))
+                globaldefinitions.dpm = DaysPerMonth(l)
 
                 For globaldefinitions.dofm = 0 To globaldefinitions.dpm - 1
                     ' Day of year is the day of month plus the month's starting offset from tnr,
                     ' chosen by the year type in sy.
-                    globaldefinitions.dofy = CShort(globaldefinitions.dofm + globaldefinitions.tnr(l + 1, globaldefinitions.sy(l + 1)))
+                    globaldefinitions.dofy = globaldefinitions.dofm + globaldefinitions.tnr(l + 1, globaldefinitions.sy(l + 1))
                     SetDay(globaldefinitions.dofy)
                     For globaldefinitions.hi = 0 To 23
                         SetHour(globaldefinitions.hi, True)  'wie TRY
@@ -528,8 +528,8 @@ Partial Public Module mnd_module1
             Next
             For l = 0 To 5
                 ' Val returns 0 for text that does not start with a number.
-                z.fd(32, 200 + l) = CSng(Val(globaldefinitions.NearestStationGh(l)))
-                z.fd(32, 206 + l) = CSng(Val(globaldefinitions.NearestStationTa(l)))
+                z.fd(32, 200 + l) = Val(globaldefinitions.NearestStationGh(l))
+                z.fd(32, 206 + l) = Val(globaldefinitions.NearestStationTa(l))
 
             Next
             z.fd(32, 300) = globaldefinitions.NStatGhFlag
@@ -551,7 +551,7 @@ Partial Public Module mnd_module1
             z.fd(32, 404) = globaldefinitions.gh_duration
             z.fd(32, 405) = globaldefinitions.gh_dist_nearest_stats '     neu 2023 07 09
             z.fd(32, 406) = globaldefinitions.tt_dist_nearest_stats '     neu 2023 07 09
-            z.fd(32, 407) = CShort(globaldefinitions.SHF)
+            z.fd(32, 407) = globaldefinitions.SHF
 
             get_meteo_h = z
         Catch ex As Exception

@@ -511,7 +511,7 @@ Partial Public Module mnd_module1
             fs.fd(167, 922) = gh_duration
             fs.fd(167, 923) = gh_dist_nearest_stats
             fs.fd(167, 924) = tt_dist_nearest_stats
-            fs.fd(167, 925) = CInt(SHF)
+            fs.fd(167, 925) = SHF
 
             Return fs
 

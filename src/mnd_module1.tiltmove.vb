@@ -47,7 +47,7 @@ Partial Public Module mnd_module1
             DayNrofMonth_dll()
             ' A non-numeric ID throws here and reaches the outer Catch, which returns the array
             ' unfilled, with error code 1.
-            SIndex = CLng(ID) : SName = name
+            SIndex = ID : SName = name
             latitude = lat : longitude = lon : altitude = alt
             If altitude <= -999 Then
                 altitude = Get_Altitude(latitude, longitude)
@@ -84,7 +84,7 @@ Partial Public Module mnd_module1
             Else : tli = tlmo
             End If
             Ta_WiMo = Ta_WiMoX : Ta_SoMo = Ta_SoMoX : Gh_WiMo = Gh_WiMoX : Gh_SoMo = Gh_SoMoX : Ta_extr = Ta_extrX : gh_extr = gh_extrX : Ta_year = Ta_yearX : Gh_year = Gh_yearX
-            RandomSeed = CShort(randomseedX)
+            RandomSeed = randomseedX
             ' Imported monthly values are used if any of rows 0..5 has a July value above its
             ' marker. Otherwise the data comes from the station number.
             If Impdata.fd(0, 6) > -99 Or Impdata.fd(1, 6) > -99 Or Impdata.fd(2, 6) > -99 Or Impdata.fd(3, 6) > -99 Or Impdata.fd(4, 6) > -999 Or Impdata.fd(5, 6) > -999 Then 'eingabe der monatsmittel mnd_werte
@@ -204,7 +204,7 @@ Partial Public Module mnd_module1
             End If
             SIndexProv = SIndex
             STypProv = Styp
-            yearx = CShort(yearxX)
+            yearx = yearxX
             ' Every year divisible by 4 is treated as a leap year, a century year only when
             ' divisible by 400. sy selects the matching column of tnr.
             If yearx Mod 4 = 0 And (yearx Mod 100 <> 0 Or yearx Mod 400 = 0) Then
@@ -278,9 +278,9 @@ Partial Public Module mnd_module1
             For u = 0 To 11
                 dpm = DaysPerMonth(u)
                 For dofm = 0 To dpm - 1
-                    dofy = CShort(dofm + tnr(u + 1, sy(u + 1)))
+                    dofy = dofm + tnr(u + 1, sy(u + 1))
                     For hi = 0 To 23
-                        nulls.fd(0, j) = gn(CShort(dofy), CShort(hi))
+                        nulls.fd(0, j) = gn(dofy, hi)
                         j += 1
                     Next hi 'hour(h),value
                 Next dofm 'day of months
