@@ -276,12 +276,8 @@ Module globaldefinitions
     Public groundtype As String
     Public SIndex, SIndexProv As Long
     Public CMx(4, 251) As Single
-    ''' <summary>
-    ''' The upper bound 38 is written as a literal. It equals nPar, but changing nPar alone does not
-    ''' resize ParamX or ParamS.
-    ''' </summary>
-    Public ParamX(38) As Integer
-    Public ParamS(38) As String
+    Public ParamX(nPar) As Integer
+    Public ParamS(nPar) As String
     ''' <summary>
     ''' These are variables, not Const, so they keep their initial values only until some code
     ''' assigns them.

@@ -196,13 +196,13 @@ Partial Public Module mnd_module1
                     ''   Tagesmittelwerte erstellen    ##############
 
                     For hi = 0 To 23 '################ Auswahl der 24 Stundenwerte einer Gruppe #############################
-                        ' 0.01745329 converts degrees to radians. Summing speed-weighted
+                        ' DGTORD converts degrees to radians. Summing speed-weighted
                         ' components gives a vector mean direction rather than an arithmetic mean
                         ' of angles.
                         mydat.fd(0, j) = mydat.fd(0, j) + bew(dofy, hi)
-                        fx = fx + ff(dofy, hi) * Sin(dd(dofy, hi) * 0.01745329) ' komponente Nord-Süd (positiv nach Süden)
+                        fx = fx + ff(dofy, hi) * Sin(dd(dofy, hi) * DGTORD) ' komponente Nord-Süd (positiv nach Süden)
 
-                        fy = fy + ff(dofy, hi) * Cos(dd(dofy, hi) * 0.01745329) ' Komponente Ost-West (postitv nach Westen)
+                        fy = fy + ff(dofy, hi) * Cos(dd(dofy, hi) * DGTORD) ' Komponente Ost-West (postitv nach Westen)
 
                         mydat.fd(2, j) = mydat.fd(2, j) + ff(dofy, hi)
                         mydat.fd(3, j) = mydat.fd(3, j) + ff(dofy, hi) * 0.97
@@ -232,9 +232,9 @@ Partial Public Module mnd_module1
                     mydat.fd(2, j) = mydat.fd(2, j) / 24
                     ' Example: fx = fy > 0 gives atan(1) = 45 degrees, so the direction is 45.
                     If (fx > 0) Then
-                        mydat.fd(1, j) = 90 - 57.29577951 * Atan(fy / fx)
+                        mydat.fd(1, j) = 90 - RDTODG * Atan(fy / fx)
                     ElseIf (fx < 0) Then
-                        mydat.fd(1, j) = 270 - 57.29577951 * Atan(fy / fx)
+                        mydat.fd(1, j) = 270 - RDTODG * Atan(fy / fx)
                     Else
                         ' A pure northward sum gives 360, not 0, so 0 is left to mark calm.
                         If (fy > 0) Then
