@@ -47,21 +47,21 @@ Partial Module mnd_module1
         gen_variante = 1
         option_tmy3 = False
 
-        Dim tsonx, zeit As Single
-        Dim zeitIS, zeitWIS As Single
-        Dim tminx, stx, ddy As Single
+        Dim tax, bewx As Single
+        Dim bew_next, bew_pre As Single
+        Dim ddx, dd_next, dd_pre As Single
         Dim ffx, ff_next, ff_pre As Single
         Dim n As Long
         Dim nh As Long = -1 'Stunde des Jahres fuer snt
         Dim i4 As Long
-        Dim taminx, tampm2y As Single
-        Dim detraxx, dosx, tdx As Single
-        Dim lra, lra_pre, lrax As Single          'langwelliger strahlungsanteil
-        Dim lrb, lrb_pre, lrbx As Single
-        Dim prsx, prs_pre, prsi As Single
+        Dim ta_next, ta_pre As Single
+        Dim td_next, td_pre, tdx As Single
+        Dim lra_next, lra_pre, lrax As Single          'langwelliger strahlungsanteil
+        Dim lrb_next, lrb_pre, lrbx As Single
+        Dim prs_next, prs_pre, prsx As Single
         Dim ppt_next, ppt_pre, pptx As Single
-        Dim ghlumx, ghlum_pre, ghlum_act As Single
-        Dim dirx, dir_pre, tgm As Single
+        Dim ghlum_next, ghlum_pre, ghlum_act As Single
+        Dim snt_next, snt_pre, sntx As Single
         Dim mnd As mnd_class1.f525602_15s   'Precipitation in this function is disabled (-999.0)
         '-------------------------------
         Try
@@ -199,87 +199,87 @@ Partial Module mnd_module1
                             '-------------------------------------------------
                             nh = nh + 1
                             If hi < 23 Then
-                                taminx = ta(dofy, hi + 1)
+                                ta_next = ta(dofy, hi + 1)
                                 ff_next = ff(dofy, hi + 1)
-                                detraxx = td(dofy, hi + 1)
-                                lra = iru(dofy, hi + 1)
-                                lrb = ird(dofy, hi + 1)
-                                prsx = prs(dofy, hi + 1)
+                                td_next = td(dofy, hi + 1)
+                                lra_next = iru(dofy, hi + 1)
+                                lrb_next = ird(dofy, hi + 1)
+                                prs_next = prs(dofy, hi + 1)
                                 ppt_next = ppt(dofy, hi + 1)
-                                zeitIS = bew(dofy, hi + 1)
-                                stx = dd(dofy, hi + 1)
-                                ghlumx = ghlum(dofy, hi + 1)
-                                dirx = snt(nh + 1)
+                                bew_next = bew(dofy, hi + 1)
+                                dd_next = dd(dofy, hi + 1)
+                                ghlum_next = ghlum(dofy, hi + 1)
+                                snt_next = snt(nh + 1)
                             Else
                                 ' Day index 364 is the last day and has no next day, so the
                                 ' current hour stands in for the next one. The second half-hour
                                 ' then stays flat.
                                 If dofy < 364 Then
-                                    taminx = ta(dofy + 1, 0)
+                                    ta_next = ta(dofy + 1, 0)
                                     ff_next = ff(dofy + 1, 0)
-                                    detraxx = td(dofy + 1, 0)
-                                    lra = iru(dofy + 1, 0)
-                                    lrb = ird(dofy + 1, 0)
-                                    prsx = prs(dofy + 1, 0)
+                                    td_next = td(dofy + 1, 0)
+                                    lra_next = iru(dofy + 1, 0)
+                                    lrb_next = ird(dofy + 1, 0)
+                                    prs_next = prs(dofy + 1, 0)
                                     ppt_next = ppt(dofy + 1, 0)
-                                    zeitIS = bew(dofy + 1, 0)
-                                    stx = dd(dofy + 1, 0)
-                                    ghlumx = ghlum(dofy + 1, 0)
-                                    dirx = snt(nh + 1)
+                                    bew_next = bew(dofy + 1, 0)
+                                    dd_next = dd(dofy + 1, 0)
+                                    ghlum_next = ghlum(dofy + 1, 0)
+                                    snt_next = snt(nh + 1)
                                 Else
-                                    taminx = ta(dofy, hi)
+                                    ta_next = ta(dofy, hi)
                                     ff_next = ff(dofy, hi)
-                                    detraxx = td(dofy, hi)
-                                    lra = iru(dofy, hi)
-                                    lrb = ird(dofy, hi)
-                                    prsx = prs(dofy, hi)
+                                    td_next = td(dofy, hi)
+                                    lra_next = iru(dofy, hi)
+                                    lrb_next = ird(dofy, hi)
+                                    prs_next = prs(dofy, hi)
                                     ppt_next = ppt(dofy, hi)
-                                    zeitIS = bew(dofy, hi)
-                                    stx = dd(dofy, hi)
-                                    ghlumx = ghlum(dofy, hi)
-                                    dirx = snt(nh)
+                                    bew_next = bew(dofy, hi)
+                                    dd_next = dd(dofy, hi)
+                                    ghlum_next = ghlum(dofy, hi)
+                                    snt_next = snt(nh)
                                 End If
                             End If
                             ' values of the previous hour
                             If hi > 0 Then
-                                tampm2y = ta(dofy, hi - 1)
+                                ta_pre = ta(dofy, hi - 1)
                                 ff_pre = ff(dofy, hi - 1)
-                                dosx = td(dofy, hi - 1)
+                                td_pre = td(dofy, hi - 1)
                                 lra_pre = iru(dofy, hi - 1)
                                 lrb_pre = ird(dofy, hi - 1)
                                 prs_pre = prs(dofy, hi - 1)
                                 ppt_pre = ppt(dofy, hi - 1)
-                                zeitWIS = bew(dofy, hi - 1)
-                                ddy = dd(dofy, hi - 1)
+                                bew_pre = bew(dofy, hi - 1)
+                                dd_pre = dd(dofy, hi - 1)
                                 ghlum_pre = ghlum(dofy, hi - 1)
-                                dir_pre = snt(nh - 1)
+                                snt_pre = snt(nh - 1)
                             Else
                                 ' The first hour of the year has no predecessor, so the current
                                 ' hour stands in and the first half-hour stays flat.
                                 If dofy > 0 Then
-                                    tampm2y = ta(dofy - 1, 23)
+                                    ta_pre = ta(dofy - 1, 23)
                                     ff_pre = ff(dofy - 1, 23)
-                                    dosx = td(dofy - 1, 23)
+                                    td_pre = td(dofy - 1, 23)
                                     lra_pre = iru(dofy - 1, 23)
                                     lrb_pre = ird(dofy - 1, 23)
                                     prs_pre = prs(dofy - 1, 23)
                                     ppt_pre = ppt(dofy - 1, 23)
-                                    zeitWIS = bew(dofy - 1, 23)
-                                    ddy = dd(dofy - 1, 23)
+                                    bew_pre = bew(dofy - 1, 23)
+                                    dd_pre = dd(dofy - 1, 23)
                                     ghlum_pre = ghlum(dofy - 1, 23)
-                                    dir_pre = snt(nh - 1)
+                                    snt_pre = snt(nh - 1)
                                 Else
-                                    tampm2y = ta(dofy, hi)
+                                    ta_pre = ta(dofy, hi)
                                     ff_pre = ff(dofy, hi)
-                                    dosx = td(dofy, hi)
+                                    td_pre = td(dofy, hi)
                                     lra_pre = iru(dofy, hi)
                                     lrb_pre = ird(dofy, hi)
                                     prs_pre = prs(dofy, hi)
                                     ppt_pre = ppt(dofy, hi)
-                                    zeitWIS = bew(dofy, hi)
-                                    ddy = dd(dofy, hi)
+                                    bew_pre = bew(dofy, hi)
+                                    dd_pre = dd(dofy, hi)
                                     ghlum_pre = ghlum(dofy, hi)
-                                    dir_pre = snt(nh)
+                                    snt_pre = snt(nh)
                                 End If
                             End If
 
@@ -292,34 +292,34 @@ Partial Module mnd_module1
                                     ' the line runs toward the next hour, so minute 45 with 10 now
                                     ' and 16 next gives 15/60*6+10 = 11.5. VB "/" divides as
                                     ' floating point, so the fraction is not truncated.
-                                    tsonx = (mntx - 30) / 60 * (taminx - ta(dofy, hi)) + ta(dofy, hi)
+                                    tax = (mntx - 30) / 60 * (ta_next - ta(dofy, hi)) + ta(dofy, hi)
                                     ffx = (mntx - 30) / 60 * (ff_next - ff(dofy, hi)) + ff(dofy, hi)
-                                    tdx = (mntx - 30) / 60 * (detraxx - td(dofy, hi)) + td(dofy, hi)
-                                    lrax = (mntx - 30) / 60 * (lra - iru(dofy, hi)) + iru(dofy, hi)
-                                    lrbx = (mntx - 30) / 60 * (lrb - ird(dofy, hi)) + ird(dofy, hi)
-                                    prsi = (mntx - 30) / 60 * (prsx - prs(dofy, hi)) + prs(dofy, hi)
+                                    tdx = (mntx - 30) / 60 * (td_next - td(dofy, hi)) + td(dofy, hi)
+                                    lrax = (mntx - 30) / 60 * (lra_next - iru(dofy, hi)) + iru(dofy, hi)
+                                    lrbx = (mntx - 30) / 60 * (lrb_next - ird(dofy, hi)) + ird(dofy, hi)
+                                    prsx = (mntx - 30) / 60 * (prs_next - prs(dofy, hi)) + prs(dofy, hi)
                                     pptx = (mntx - 30) / 60 * (ppt_next - ppt(dofy, hi)) + ppt(dofy, hi)
-                                    zeit = (mntx - 30) / 60 * (zeitIS - bew(dofy, hi)) + bew(dofy, hi)
-                                    ghlum_act = (mntx - 30) / 60 * (ghlumx - ghlum(dofy, hi)) + ghlum(dofy, hi)
+                                    bewx = (mntx - 30) / 60 * (bew_next - bew(dofy, hi)) + bew(dofy, hi)
+                                    ghlum_act = (mntx - 30) / 60 * (ghlum_next - ghlum(dofy, hi)) + ghlum(dofy, hi)
                                     ' Wind direction is not interpolated. Each half-hour takes a
                                     ' whole neighbouring hour's direction.
-                                    tminx = stx
-                                    tgm = (mntx - 30) / 60 * (dirx - snt(nh)) + snt(nh)
+                                    ddx = dd_next
+                                    sntx = (mntx - 30) / 60 * (snt_next - snt(nh)) + snt(nh)
                                 Else
                                     ' Before minute 30 the line runs back toward the previous
                                     ' hour. Minute 0 with 10 now and 8 before gives -30/60*2+10 =
                                     ' 9, the midpoint of the two hours.
-                                    tsonx = (mntx - 30) / 60 * (ta(dofy, hi) - tampm2y) + ta(dofy, hi)
+                                    tax = (mntx - 30) / 60 * (ta(dofy, hi) - ta_pre) + ta(dofy, hi)
                                     ffx = (mntx - 30) / 60 * (ff(dofy, hi) - ff_pre) + ff(dofy, hi)
-                                    tdx = (mntx - 30) / 60 * (td(dofy, hi) - dosx) + td(dofy, hi)
+                                    tdx = (mntx - 30) / 60 * (td(dofy, hi) - td_pre) + td(dofy, hi)
                                     lrax = (mntx - 30) / 60 * (iru(dofy, hi) - lra_pre) + iru(dofy, hi)
                                     lrbx = (mntx - 30) / 60 * (ird(dofy, hi) - lrb_pre) + ird(dofy, hi)
-                                    prsi = (mntx - 30) / 60 * (prs(dofy, hi) - prs_pre) + prs(dofy, hi)
+                                    prsx = (mntx - 30) / 60 * (prs(dofy, hi) - prs_pre) + prs(dofy, hi)
                                     pptx = (mntx - 30) / 60 * (ppt(dofy, hi) - ppt_pre) + ppt(dofy, hi)
-                                    zeit = (mntx - 30) / 60 * (bew(dofy, hi) - zeitWIS) + bew(dofy, hi)
+                                    bewx = (mntx - 30) / 60 * (bew(dofy, hi) - bew_pre) + bew(dofy, hi)
                                     ghlum_act = (mntx - 30) / 60 * (ghlum(dofy, hi) - ghlum_pre) + ghlum(dofy, hi)
-                                    tminx = ddy
-                                    tgm = (mntx - 30) / 60 * (snt(nh) - dir_pre) + snt(nh)
+                                    ddx = dd_pre
+                                    sntx = (mntx - 30) / 60 * (snt(nh) - snt_pre) + snt(nh)
                                 End If
 
                                 ' A measured minute value for column 0 is used only when it is not
@@ -328,17 +328,17 @@ Partial Module mnd_module1
                                 If bemi(dofy, hi * 60 + mntx) > -999 And ghmi(dofy, hi * 60 + mntx) > 0 Then
                                     mnd.fd(0, n) = bemi(dofy, hi * 60 + mntx)
                                 Else
-                                    mnd.fd(0, n) = zeit
+                                    mnd.fd(0, n) = bewx
                                 End If
-                                mnd.fd(1, n) = tminx     '21.3.08
+                                mnd.fd(1, n) = ddx     '21.3.08
                                 mnd.fd(2, n) = ffx
                                 mnd.fd(3, n) = ffx * 0.97
                                 ' Column 4 is always -999.
                                 mnd.fd(4, n) = -999.0
                                 mnd.fd(5, n) = pptx       'niederschlag
-                                mnd.fd(6, n) = prsi       'pressure
-                                mnd.fd(7, n) = tsonx      'temperature
-                                mnd.fd(8, n) = rhcalc(tdx, tsonx)     'relative humidity
+                                mnd.fd(6, n) = prsx       'pressure
+                                mnd.fd(7, n) = tax      'temperature
+                                mnd.fd(8, n) = rhcalc(tdx, tax)     'relative humidity
                                 ' Direct radiation is global minus diffuse for the same minute.
                                 mnd.fd(9, n) = ghmi(dofy, hi * 60 + mntx) - dhmi(dofy, hi * 60 + mntx)  '!!! 5.4.08
                                 mnd.fd(10, n) = dhmi(dofy, hi * 60 + mntx)
@@ -346,7 +346,7 @@ Partial Module mnd_module1
                                 ' Upward long-wave radiation is stored with a negative sign.
                                 mnd.fd(12, n) = -lrax     'langwellige Ausstrahlung
                                 mnd.fd(13, n) = lrbx      'langwellige Einstrahlung
-                                mnd.fd(14, n) = tgm
+                                mnd.fd(14, n) = sntx
                             Next
                         Next
                     Next
