@@ -174,7 +174,7 @@ Partial Public Module mnd_module1
                     tti(12) = tti(12) / 12
                     STyp = 7
                 End If
-                'check for sunshine
+                'check for wind speed
                 imp_ff = True
                 For m = 0 To 11
                     If Impdata.fd(2, m) <= 0 Then imp_ff = False
@@ -326,15 +326,14 @@ Partial Public Module mnd_module1
 
             'Revision in version 10.1
             If (scenario <= 0 And STyp > 3 And STyp <> 10) Then
-                ' Period_Adaption holds 0 or 1, so comparing it with False tests for 0.
-                If Period_Adaption = False Then
+                If Period_Adaption = 0 Then
                     beginnPT = 1961
                     endPT = 1990
                 Else
                     beginnPT = 2000
                     endPT = 2009
                 End If
-                If Period_AdaptionR = False Then
+                If Period_AdaptionR = 0 Then
                     beginnPG = 1981
                     endPG = 1990
                 Else
@@ -422,7 +421,7 @@ Partial Public Module mnd_module1
             ElseIf STyp = 5 Then
                 ' For type 5 stations, the reported temperature period depends only on
                 ' Period_Adaption and not on the bounds set above.
-                If Period_Adaption = False Then
+                If Period_Adaption = 0 Then
                     Meteo_dat_70.fd(20, 1) = 1961
                     Meteo_dat_70.fd(20, 2) = 1990
                 Else
