@@ -1,6 +1,4 @@
 Partial Public Module mnd_module1
-#Region "Declarations"
-#End Region
 
     ''' <summary>
     ''' Generates one year of hourly data into a 15 × 8762 table for the given site.

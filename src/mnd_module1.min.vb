@@ -373,10 +373,10 @@ Partial Public Module mnd_module1
                 If gen_variante = 7 Then ktmin_gen3()
                 diffuse_dirint() 'incl. use of diffuse_model
 
-            Catch error00 As Exception
+            Catch ex As Exception
                 ' The exception message is converted to a number and stored as the status. A
                 ' non-numeric message gives status 1.
-                ret.fd(0, 527041) = ErrorCode(error00)
+                ret.fd(0, 527041) = ErrorCode(ex)
             End Try
 
             ' min starts at -1 because it is increased before each write, so the first minute

@@ -370,10 +370,10 @@ Partial Public Module mnd_module1
             Meteo_dat_70.fd(20, 0) = 0 'reset error flag
             Try
                 calculate_x()
-            Catch ex1 As Exception
+            Catch ex As Exception
                 ' The exception message is turned into a number and stored as the error code, or
                 ' 1 when it is not a number.
-                Meteo_dat_70.fd(20, 0) = ErrorCode(ex1)
+                Meteo_dat_70.fd(20, 0) = ErrorCode(ex)
             End Try
 
 

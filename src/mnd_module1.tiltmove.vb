@@ -266,10 +266,10 @@ Partial Public Module mnd_module1
                 ' This overrides any format set from the format argument.
                 Formattyp = 5
                 calculate_x()
-            Catch exx As Exception
+            Catch ex As Exception
                 ' The exception message is read as a number and truncated, e.g. "15.7" gives 15.
                 ' A message that is not a number gives 1.
-                nulls.fd(1, 0) = ErrorCode(exx)
+                nulls.fd(1, 0) = ErrorCode(ex)
             End Try
             ''write result to dataarray
             j = 0
