@@ -16,18 +16,18 @@ Partial Public Module mnd_module1
             Ta_extrX As Short, gh_extrX As Short, Ta_yearX As Short, Gh_yearX As Short, randomseedX As Short, imphname As String, yearxX As Short, izrmX As Single, astol As Boolean) As mnd_class1.f8784_2s
         Dim i, j As Long
         Dim u As Short
-        Dim nulls As mnd_class1.f8784_2s
-        nulls = New mnd_class1.f8784_2s
+        Dim ret As mnd_class1.f8784_2s
+        ret = New mnd_class1.f8784_2s
         option_tmy3 = False
 
         Try
-            nulls.Initialize()
+            ret.Initialize()
             ' Every slot starts at -999, so hours that are never written stay -999, such as the
             ' last 24 in a year of 365 days. Any error before the calculation also leaves the
             ' error code at -999.
             For i = 0 To 1
                 For j = 0 To 8783
-                    nulls.fd(i, j) = -999.0!
+                    ret.fd(i, j) = -999.0!
                 Next j
             Next i
             datadir = datapath
@@ -35,8 +35,8 @@ Partial Public Module mnd_module1
             ' The file name is appended with no separator, so datapath must end with one. A
             ' missing database returns error code 12 with all hours at -999.
             If Not System.IO.File.Exists(datadir & "dat2010pw.mdb") Then
-                nulls.fd(1, 0) = 12 'database file not found
-                Return nulls
+                ret.fd(1, 0) = 12 'database file not found
+                Return ret
             End If
             If stypt > 0 And stypt < 200 Then
                 Styp = stypt
@@ -261,7 +261,7 @@ Partial Public Module mnd_module1
             End If
 
             ' The error slot is reset to 0 only once setup has succeeded.
-            nulls.fd(1, 0) = 0
+            ret.fd(1, 0) = 0
             Try
                 ' This overrides any format set from the format argument.
                 Formattyp = 5
@@ -269,7 +269,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' The exception message is read as a number and truncated, e.g. "15.7" gives 15.
                 ' A message that is not a number gives 1.
-                nulls.fd(1, 0) = ErrorCode(ex)
+                ret.fd(1, 0) = ErrorCode(ex)
             End Try
             ''write result to dataarray
             j = 0
@@ -280,16 +280,16 @@ Partial Public Module mnd_module1
                 For dofm = 0 To dpm - 1
                     dofy = dofm + tnr(u + 1, sy(u + 1))
                     For hi = 0 To 23
-                        nulls.fd(0, j) = gn(dofy, hi)
+                        ret.fd(0, j) = gn(dofy, hi)
                         j += 1
                     Next hi 'hour(h),value
                 Next dofm 'day of months
             Next u 'month
 
-            Return nulls
+            Return ret
         Catch ex As Exception
-            nulls.fd(1, 0) = ErrorCode(ex)
-            Return nulls
+            ret.fd(1, 0) = ErrorCode(ex)
+            Return ret
         End Try
     End Function
 End Module
