@@ -78,7 +78,7 @@ Partial Public Module mnd_module1
             If altitude <= -999.0 Then altitude = Get_Altitude(latitude, longitude)
 
             ' A zone below -12 means none was given, so it is computed from the location.
-            If tzone >= (-12) Then
+            If tzone >= -12 Then
                 IZzoneProv = tzone
             Else
                 IZZone = calc_timezone(datadir, latitude, longitude)
@@ -91,7 +91,7 @@ Partial Public Module mnd_module1
             SHHIF = Horshave
             timesys = tisys
             ' Out-of-range azimuth or inclination falls back to 0.
-            If azim >= (-180) And azim <= 180 Then
+            If azim >= -180 And azim <= 180 Then
                 FlAziDeg = azim
             Else
                 FlAziDeg = 0.0
@@ -149,8 +149,8 @@ Partial Public Module mnd_module1
             'Importdata - monthly data for constructing dummy stations
             '********************************************************
 
-            If ImportValues.fd(0, 6) > (-99.0) Or ImportValues.fd(1, 6) > (-99.0) Or ImportValues.fd(2, 6) > (-99.0) Or _
-                ImportValues.fd(3, 6) > (-99.0) Or ImportValues.fd(4, 6) > (-999.0) Or ImportValues.fd(5, 6) > (-999.0) Then 'execute import
+            If ImportValues.fd(0, 6) > -99.0 Or ImportValues.fd(1, 6) > -99.0 Or ImportValues.fd(2, 6) > -99.0 Or _
+                ImportValues.fd(3, 6) > -99.0 Or ImportValues.fd(4, 6) > -999.0 Or ImportValues.fd(5, 6) > -999.0 Then 'execute import
 
                 ' This branch runs when any of rows 0-5 holds a value above its missing marker at
                 ' index 6. Rows 6-10 alone never trigger it.
@@ -167,7 +167,7 @@ Partial Public Module mnd_module1
                         ghi(k) = ImportValues.fd(0, k)
                         ghi(12) = ghi(12) + ghi(k)
                     Next k
-                    ghi(12) = ghi(12) / (12.0) 'annual mean
+                    ghi(12) = ghi(12) / 12.0 'annual mean
 
                     STyp = 7 'sources for monthly data unknown
                 End If
@@ -176,7 +176,7 @@ Partial Public Module mnd_module1
                 ' Temperatures may be negative, so only months 0, 3 and 6 are checked. The row is
                 ' rejected if all three are zero or any one is -999.
                 If (ImportValues.fd(1, 0) = 0.0 And ImportValues.fd(1, 3) = 0.0 And ImportValues.fd(1, 6) = 0.0) Or _
-                 (ImportValues.fd(1, 0) = (-999.0) Or ImportValues.fd(1, 3) = (-999.0) Or ImportValues.fd(1, 6) = (-999.0)) Then _
+                 (ImportValues.fd(1, 0) = -999.0 Or ImportValues.fd(1, 3) = -999.0 Or ImportValues.fd(1, 6) = -999.0) Then _
                   imp_ta = False
 
                 If imp_ta = True Then
@@ -185,7 +185,7 @@ Partial Public Module mnd_module1
                         tti(k) = ImportValues.fd(1, k)
                         tti(12) = tti(12) + tti(k)
                     Next k
-                    tti(12) = tti(12) / (12.0) 'annual mean
+                    tti(12) = tti(12) / 12.0 'annual mean
 
                     STyp = 7 'sources for monthly data unknown
                 End If
@@ -200,12 +200,12 @@ Partial Public Module mnd_module1
                         ffi(k) = ImportValues.fd(2, k)
                         ffi(12) = ffi(12) + ffi(k)
                     Next k
-                    ffi(12) = ffi(12) / (12.0) 'annual mean
+                    ffi(12) = ffi(12) / 12.0 'annual mean
                 End If
 
                 imp_td = True
                 If (ImportValues.fd(3, 0) = 0.0 And ImportValues.fd(3, 3) = 0.0 And ImportValues.fd(3, 6) = 0.0) Or _
-                 (ImportValues.fd(3, 0) = (-999.0) Or ImportValues.fd(3, 3) = (-999.0) Or ImportValues.fd(3, 6) = (-999.0)) Then _
+                 (ImportValues.fd(3, 0) = -999.0 Or ImportValues.fd(3, 3) = -999.0 Or ImportValues.fd(3, 6) = -999.0) Then _
                   imp_td = False
                 If imp_td = True Then
                     tdi(12) = 0.0
@@ -213,7 +213,7 @@ Partial Public Module mnd_module1
                         tdi(k) = ImportValues.fd(3, k)
                         tdi(12) = tdi(12) + tdi(k)
                     Next k
-                    tdi(12) = tdi(12) / (12.0) 'annual mean
+                    tdi(12) = tdi(12) / 12.0 'annual mean
                 End If
 
                 imp_rr = True
@@ -228,7 +228,7 @@ Partial Public Module mnd_module1
                     Next k
                     ' Precipitation and rain days keep the yearly sum in index 12 instead of a
                     ' mean; dividing by 1 leaves it unchanged.
-                    rri(12) = rri(12) / (1.0) 'annual sum
+                    rri(12) = rri(12) / 1.0 'annual sum
                 End If
 
                 imp_rd = True
@@ -242,7 +242,7 @@ Partial Public Module mnd_module1
                         rdi(k) = ImportValues.fd(5, k)
                         rdi(12) = rdi(12) + rdi(k)
                     Next k
-                    rdi(12) = rdi(12) / (1.0) 'annual sum
+                    rdi(12) = rdi(12) / 1.0 'annual sum
                 End If
 
                 imp_dh = True
@@ -255,22 +255,22 @@ Partial Public Module mnd_module1
                         dhi(k) = ImportValues.fd(6, k)
                         dhi(12) = dhi(12) + dhi(k)
                     Next k
-                    dhi(12) = dhi(12) / (12.0) 'annual mean
+                    dhi(12) = dhi(12) / 12.0 'annual mean
                 End If
                 dhimp = imp_dh 'Flag dhi-values for Erase within mnds.generator
 
                 imp_tdist = True
                 If (ImportValues.fd(7, 0) = 0.0 And ImportValues.fd(7, 3) = 0.0 And ImportValues.fd(7, 6) = 0.0) Or _
-                (ImportValues.fd(7, 0) = (-999.0) Or ImportValues.fd(7, 3) = (-999.0) Or ImportValues.fd(7, 6) = (-999.0)) Then _
+                (ImportValues.fd(7, 0) = -999.0 Or ImportValues.fd(7, 3) = -999.0 Or ImportValues.fd(7, 6) = -999.0) Then _
                 imp_tdist = False
                 If (ImportValues.fd(8, 0) = 0.0 And ImportValues.fd(8, 3) = 0.0 And ImportValues.fd(8, 6) = 0.0) Or _
-                 (ImportValues.fd(8, 0) = (-999.0) Or ImportValues.fd(8, 3) = (-999.0) Or ImportValues.fd(8, 6) = (-999.0)) Then _
+                 (ImportValues.fd(8, 0) = -999.0 Or ImportValues.fd(8, 3) = -999.0 Or ImportValues.fd(8, 6) = -999.0) Then _
                   imp_tdist = False
                 If (ImportValues.fd(9, 0) = 0.0 And ImportValues.fd(9, 3) = 0.0 And ImportValues.fd(9, 6) = 0.0) Or _
-                 (ImportValues.fd(9, 0) = (-999.0) Or ImportValues.fd(9, 3) = (-999.0) Or ImportValues.fd(9, 6) = (-999.0)) Then _
+                 (ImportValues.fd(9, 0) = -999.0 Or ImportValues.fd(9, 3) = -999.0 Or ImportValues.fd(9, 6) = -999.0) Then _
                   imp_tdist = False
                 If (ImportValues.fd(10, 0) = 0.0 And ImportValues.fd(10, 3) = 0.0 And ImportValues.fd(10, 6) = 0.0) Or _
-                 (ImportValues.fd(10, 0) = (-999.0) Or ImportValues.fd(10, 3) = (-999.0) Or ImportValues.fd(10, 6) = (-999.0)) Then _
+                 (ImportValues.fd(10, 0) = -999.0 Or ImportValues.fd(10, 3) = -999.0 Or ImportValues.fd(10, 6) = -999.0) Then _
                   imp_tdist = False
                 ' All four temperature-distribution rows must pass, or none of them is imported.
                 If imp_tdist = True Then
@@ -288,17 +288,17 @@ Partial Public Module mnd_module1
                         thmaxi(k) = ImportValues.fd(10, k)
                         thmaxi(12) = thmaxi(12) + thmaxi(k)
                     Next k
-                    tddmin(12) = tddmin(12) / (12.0) 'annual mean
-                    tddmax(12) = tddmax(12) / (12.0) 'annual mean
-                    thmini(12) = thmini(12) / (12.0) 'annual mean
-                    thmaxi(12) = thmaxi(12) / (12.0) 'annual mean
+                    tddmin(12) = tddmin(12) / 12.0 'annual mean
+                    tddmax(12) = tddmax(12) / 12.0 'annual mean
+                    thmini(12) = thmini(12) / 12.0 'annual mean
+                    thmaxi(12) = thmaxi(12) / 12.0 'annual mean
                 End If
 
             Else
 
                 ' The ID is compared as a number. A non-numeric ID throws here, and the outer
                 ' Catch then returns the table with its error cell at 1.
-                If SIndex > (100) Then  'import station
+                If SIndex > 100 Then  'import station
                     If stypt <= 0 Then STyp = 3
                     read_wmonr() 'import WMO - station
                 Else
@@ -312,7 +312,7 @@ Partial Public Module mnd_module1
             yearx = yearxX
 
             ' A leap year (divisible by 4, a century year only by 400) adds one day to all 14 entries.
-            If yearx Mod (4) = 0 And (yearx Mod 100 <> 0 Or yearx Mod 400 = 0) Then '4 - year
+            If yearx Mod 4 = 0 And (yearx Mod 100 <> 0 Or yearx Mod 400 = 0) Then '4 - year
                 For i = 0 To 13 ' Month, 0 to 11 and 12 for YSUM
                     sy(i) = +1
                 Next i
@@ -387,8 +387,8 @@ Partial Public Module mnd_module1
 
             Try
                 calculate_x() 'zweite Schicht Berechnungen
-                For z = 0 To (165)
-                    For m = 0 To (1229)
+                For z = 0 To 165
+                    For m = 0 To 1229
                         hist_schmiede(z, m) = 0.0
                     Next m
                 Next z
@@ -400,13 +400,13 @@ Partial Public Module mnd_module1
                 For i = 0 To 10
 
                     If i >= 0 And i <= 3 Then
-                        FlAziDeg = (180) - (i * 30)
+                        FlAziDeg = 180 - (i * 30)
                     End If
                     If i >= 4 And i <= 7 Then
-                        FlAziDeg = (180) - (i * 15 + 45)
+                        FlAziDeg = 180 - (i * 15 + 45)
                     End If
                     If i >= 8 And i <= 10 Then
-                        FlAziDeg = (180) - (i * 10 + 80)
+                        FlAziDeg = 180 - (i * 10 + 80)
                     End If
 
                     For z = 0 To 14
@@ -439,7 +439,7 @@ Partial Public Module mnd_module1
             End Try
 
             For i = 0 To 166
-                For m = 0 To (1229)
+                For m = 0 To 1229
                     fs.fd(i, m) = hist_schmiede(i, m)
                 Next m
             Next i
