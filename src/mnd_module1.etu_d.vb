@@ -1,5 +1,4 @@
 Imports System.Math
-Imports vb = Microsoft.VisualBasic
 Imports System.IO
 
 Partial Public Module mnd_module1

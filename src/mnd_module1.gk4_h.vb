@@ -1,11 +1,3 @@
-Imports System
-Imports System.IO
-Imports Microsoft.VisualBasic
-Imports Microsoft.VisualBasic.FileIO
-Imports System.Math
-Imports System.Array
-Imports System.Random
-
 Partial Public Module mnd_module1
 
     ''' <summary>

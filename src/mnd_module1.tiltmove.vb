@@ -1,6 +1,3 @@
-Imports System.Math
-Imports System.IO
-Imports System.DateTime
 Partial Public Module mnd_module1
     ''' <summary>
     ''' Returns hourly values in row 0, up to 8784 entries (366 × 24), and an error code in row 1,
