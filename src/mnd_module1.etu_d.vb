@@ -22,7 +22,7 @@ Partial Public Module mnd_module1
         SName = "hott"
         Fix_Albedo = -999
         STyp = 5
-        formattyp = 13
+        Formattyp = 13
         TL_varied = True
         Tilt_model = 0
         diffuse_model = 0
@@ -59,7 +59,7 @@ Partial Public Module mnd_module1
             altitude = alt
             ' An altitude of -999 or less means it is looked up from the coordinates.
             If altitude <= -999 Then
-                altitude = get_altitude(latitude, longitude)
+                altitude = Get_Altitude(latitude, longitude)
             End If
             ' A time zone below -12 means it is derived from the coordinates.
             If tzone >= -12 Then

@@ -476,7 +476,7 @@ Partial Public Module mnd_module1
                 fs.fd(1 + k, 1231) = ddi(k)
                 fs.fd(14 + k, 1231) = rdi(k)
                 fs.fd(27 + k, 1231) = ghmonth(k)
-                fs.fd(40 + k, 1231) = dhMonth(k)
+                fs.fd(40 + k, 1231) = DhMonth(k)
                 fs.fd(53 + k, 1231) = rri(k)
                 fs.fd(66 + k, 1231) = sdi(k)
                 fs.fd(79 + k, 1231) = ffi(k)
@@ -490,7 +490,7 @@ Partial Public Module mnd_module1
             ' columns 370-735.
             For i = 0 To 365
                 fs.fd(167, i) = ghdm(i)
-                fs.fd(167, i + 370) = Taday(i)
+                fs.fd(167, i + 370) = taday(i)
             Next i
             For k = 0 To 5
                 ' Val yields 0 for text that does not start with a number.

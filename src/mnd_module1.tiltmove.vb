@@ -36,8 +36,8 @@ Partial Public Module mnd_module1
                 Return ret
             End If
             If stypt > 0 And stypt < 200 Then
-                Styp = stypt
-                If Styp = 2 Then Styp = 3
+                STyp = stypt
+                If STyp = 2 Then STyp = 3
             End If
             If format > 0 And format < 200 Then Formattyp = format
             Monatsname_dll()
@@ -98,9 +98,9 @@ Partial Public Module mnd_module1
                         ghi(12) += ghi(u)
                     Next u
                     ghi(12) /= 12
-                    ' Importing irradiance or temperature sets Styp to 7, which replaces the value
+                    ' Importing irradiance or temperature sets STyp to 7, which replaces the value
                     ' taken from stypt.
-                    Styp = 7
+                    STyp = 7
                 End If
                 imp_ta = True
                 ' And binds tighter than Or. Temperature is rejected if January, April and July
@@ -113,7 +113,7 @@ Partial Public Module mnd_module1
                         tti(12) += tti(u)
                     Next u
                     tti(12) /= 12
-                    Styp = 7
+                    STyp = 7
                 End If
                 imp_ff = True
                 For u = 0 To 11
@@ -194,13 +194,13 @@ Partial Public Module mnd_module1
                 End If
             Else
                 If SIndex > 100 Then '' einlesen der wetter daten von WMO NR
-                    If stypt <= 0 Then Styp = 3
+                    If stypt <= 0 Then STyp = 3
                     read_wmonr()
-                Else : Styp = 5
+                Else : STyp = 5
                 End If
             End If
             SIndexProv = SIndex
-            STypProv = Styp
+            STypProv = STyp
             yearx = yearxX
             ' Every year divisible by 4 is treated as a leap year, a century year only when
             ' divisible by 400. sy selects the matching column of tnr.
@@ -224,9 +224,9 @@ Partial Public Module mnd_module1
                 beginnPG = yearx : endPG = yearx
                 beginnPT = yearx : endPT = yearx
             End If
-            ' For scenario runs, or Styp 3 or lower, or Styp 10, the period bounds keep their
+            ' For scenario runs, or STyp 3 or lower, or STyp 10, the period bounds keep their
             ' values from the branch above or from an earlier call.
-            If scenario <= 0 And Styp > 3 And Styp <> 10 Then
+            If scenario <= 0 And STyp > 3 And STyp <> 10 Then
                 If Period_Adaption = 0 Then
                     beginnPT = 1961 : endPT = 1990
                 Else
