@@ -95,7 +95,7 @@ Module globaldefinitions
     Public BMh(365, 23) As Single ' direkte horizontale Strahlung
     Public Gkh(365, 23) As Single ' Globalstrahlung in Kollektorausrichtung
     Public Dkh(365, 23) As Single ' Diffusstrahlung in Kollektorausrichtung
-    Public Gcs(365, 23) As Single ' Globalstrahlung aud einer geneigte Fläche (auch horizontal)
+    Public Gcs(365, 23) As Single ' horizontale Globalstrahlung bei klarem Himmel
     ''' <summary>
     ''' An upper bound of 360 gives 361 entries, indices 0 to 360.
     ''' </summary>
@@ -127,7 +127,7 @@ Module globaldefinitions
     Public prs(365, 23) As Single ' Luftdruck in hPa
     Public tatf(365, 23) As Single ' Lufttemperatur in Kelvin
     Public drr(365, 23) As Single ' Windsektor
-    Public ppt(365, 23) As Single ' Potentielle Temperatur
+    Public ppt(365, 23) As Single ' Niederschlag in mm/h
     Public dd(365, 23) As Single ' Windrichtung
     Public tsurf(365, 23) As Single ' Temperatur der Erdoberfläche in Kelvin
 
@@ -345,7 +345,7 @@ Module globaldefinitions
     ''' 167 * 1230 Singles at 4 bytes each take 821,640 bytes. They are allocated when the module is
     ''' first used.
     ''' </summary>
-    Public hist_schmiede(166, 1229) As Single 'Exkel tabelle zum Perioden Anpassung
+    Public hist_schmiede(166, 1229) As Single 'Excel tabelle zum Perioden Anpassung
     Public epy(365, 23) As Single
     Public tgrd(365, 23) As Single
     Public ffx(365, 23) As Single
