@@ -62,7 +62,7 @@ Partial Module mnd_module1
         Dim ppt_next, ppt_pre, pptx As Single
         Dim ghlum_next, ghlum_pre, ghlum_act As Single
         Dim snt_next, snt_pre, sntx As Single
-        Dim mnd As mnd_class1.f525602_15s   'Precipitation in this function is disabled (-999.0)
+        Dim mnd As mnd_class1.f525602_15s   'Row 4 in this function is disabled (-999.0)
         '-------------------------------
         Try
             'definitions

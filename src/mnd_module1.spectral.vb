@@ -213,7 +213,7 @@ Partial Public Module mnd_module1
                     ' The same holds for rdi.
                     rri(12) = rri(12) / 1
                 End If
-                'check for precipitation (if preciptation = 0 then True)
+                'check for precipitation days (0 days is accepted)
                 imp_rd = True
                 For m = 0 To 11
                     ' Zero counts as valid here, unlike the other imports, because a month may
