@@ -177,13 +177,13 @@ Partial Public Module mnd_module1
                 ''#     Monats- oder Tagesmittelwerte erstellen  ##################
                 For dofm = 0 To dpm - 1
                     dofy = dofm + tnr(mymonth + 1, sy(mymonth + 1))
-                    Dim Tmm As Single
+                    Dim tdmean As Single
                     Dim fx As Single
                     Dim fy As Single
 
                     fx = 0
                     fy = 0
-                    Tmm = 0
+                    tdmean = 0
                     j = j + 1
                     ' Clears the day's 15 sums, replacing the -999 fill.
                     For hi = 0 To 23 'Auswahl der 24 Stundenwer
@@ -213,7 +213,7 @@ Partial Public Module mnd_module1
 
                         ' Humidity comes from the daily means of td and ta, not from hourly
                         ' values.
-                        Tmm = Tmm + td(dofy, hi)
+                        tdmean = tdmean + td(dofy, hi)
 
                         mydat.fd(9, j) = mydat.fd(9, j) + bkz(dofy, hi)
                         If SHF Then
@@ -250,8 +250,8 @@ Partial Public Module mnd_module1
                     mydat.fd(6, j) = mydat.fd(6, j) / 24
                     mydat.fd(7, j) = mydat.fd(7, j) / 24
 
-                    Tmm = Tmm / 24
-                    mydat.fd(8, j) = rhcalc(Tmm, mydat.fd(7, j))
+                    tdmean = tdmean / 24
+                    mydat.fd(8, j) = rhcalc(tdmean, mydat.fd(7, j))
 
                     mydat.fd(9, j) = mydat.fd(9, j) / 24
                     mydat.fd(10, j) = mydat.fd(10, j) / 24
